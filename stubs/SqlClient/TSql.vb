@@ -88,7 +88,7 @@ Namespace Global.System.Data.SqlClient
             If Not forTSql Then Return c
             c.CreateFunction(Of Object, Object)("YEAR", Function(x) DatePart(x, Function(d) d.Year), True)
             c.CreateFunction(Of Object, Object)("MONTH", Function(x) DatePart(x, Function(d) d.Month), True)
-            c.CreateFunction(Of Object, Object, Object)("RIGHT", Function(s, n) If(IsNull(s) OrElse IsNull(n), DBNull.Value, CObj(Tail(s.ToString(), Convert.ToInt32(n)))), True)
+            c.CreateFunction(Of Object, Object, Object)("TSQL_RIGHT", Function(s, n) If(IsNull(s) OrElse IsNull(n), DBNull.Value, CObj(Tail(s.ToString(), Convert.ToInt32(n)))), True)
             c.CreateFunction(Of Object, Object, Object, Object)("DATEDIFF", AddressOf DateDifference, True)
             c.CreateFunction(Of Object, Object, Object)("TSQL_CONVERT", AddressOf Styled, True)
             c.CreateFunction(Of Object, Object)("XMLTEXT", Function(x) If(IsNull(x), x, x.ToString().Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")), True)
@@ -213,6 +213,8 @@ Namespace Global.System.Data.SqlClient
                 Case Else
                     If TypeOf raw Is Long Then Return FromSqlite(raw, "INT")
                     If TypeOf raw Is Double Then Return Convert.ToDecimal(raw)
+                    ' A computed date (MIN of a DATE column, date(...)) comes back as text.
+                    If TypeOf raw Is String AndAlso Regex.IsMatch(raw.ToString(), "^\d{4}-\d\d-\d\d( \d\d:\d\d:\d\d)?$") Then Return FromSqlite(raw, "DATE")
                     Return raw
             End Select
         End Function
@@ -251,7 +253,7 @@ Namespace Global.System.Data.SqlClient
                 Case 2067, 1555 : number = 2627     ' UNIQUE, PRIMARY KEY
                 Case 787 : number = 547             ' FOREIGN KEY
                 Case 1299 : number = 515            ' NOT NULL
-                Case 275 : number = If(ex.Message.Contains("length("), 2628, 547)   ' CHECK; the length checks stand for NVARCHAR(n)
+                Case 275 : number = If(ex.Message.Contains("length"), 2628, 547)   ' CHECK; the length checks stand for NVARCHAR(n)
                 Case Else
                     If ex.Message.Contains("no such table") Then
                         number = 208
@@ -282,11 +284,13 @@ Namespace Global.System.Data.SqlClient
                         For i = 0 To reader.FieldCount - 1
                             result.Names.Add(reader.GetName(i))
                         Next
+                        Dim declared(reader.FieldCount - 1) As String
                         While reader.Read()
+                            If result.Rows.Count = 0 Then declared = DeclaredTypes(reader)
                             Dim values(reader.FieldCount - 1) As Object
                             For i = 0 To values.Length - 1
                                 values(i) = reader.GetValue(i)
-                                If Not IsNull(values(i)) Then values(i) = FromSqlite(values(i), reader.GetDataTypeName(i))
+                                If Not IsNull(values(i)) Then values(i) = FromSqlite(values(i), If(declared(i), reader.GetDataTypeName(i)))
                             Next
                             result.Rows.Add(values)
                         End While
@@ -296,6 +300,23 @@ Namespace Global.System.Data.SqlClient
                     Throw Failure(ex)
                 End Try
             End Using
+        End Function
+
+        ''' <summary>The declared DECIMAL(p,s) of result columns taken from a table (the reader gives the name alone).</summary>
+        Private Function DeclaredTypes(reader As SqliteDataReader) As String()
+            Dim declared(reader.FieldCount - 1) As String
+            Dim schema As DataTable = Nothing
+            For i = 0 To declared.Length - 1
+                If Not {"DECIMAL", "NUMERIC"}.Contains(reader.GetDataTypeName(i).ToUpperInvariant()) Then Continue For
+                If schema Is Nothing Then schema = reader.GetSchemaTable()
+                Using cmd = conn.Inner.CreateCommand()
+                    cmd.CommandText = "SELECT type FROM pragma_table_info($t) WHERE name = $c"
+                    cmd.Parameters.AddWithValue("$t", schema.Rows(i)("BaseTableName"))
+                    cmd.Parameters.AddWithValue("$c", schema.Rows(i)("BaseColumnName"))
+                    declared(i) = TryCast(cmd.ExecuteScalar(), String)
+                End Using
+            Next
+            Return declared
         End Function
 
         Private Function Scalar(t As List(Of Tok)) As Object
@@ -352,8 +373,16 @@ Namespace Global.System.Data.SqlClient
             Return toks
         End Function
 
+        ''' <summary>The tokens as text; a word keeps its "(" so that a declared type stays whole.</summary>
         Private Shared Function Join(t As IEnumerable(Of Tok)) As String
-            Return String.Join(" ", t.Select(Function(x) x.Text))
+            Dim out As New Text.StringBuilder
+            Dim before As Tok = Nothing
+            For Each x In t
+                If before IsNot Nothing AndAlso Not (x.Text = "(" AndAlso before.Kind = "W"c) Then out.Append(" "c)
+                out.Append(x.Text)
+                before = x
+            Next
+            Return out.ToString()
         End Function
 
         ''' <summary>Tokens from pieces: text is lexed, tokens and token lists are taken as they are.</summary>
@@ -496,6 +525,9 @@ Namespace Global.System.Data.SqlClient
 
         Friend Sub Run(sql As String)
             Dim toks = Lex(sql)
+            For k = toks.Count - 2 To 0 Step -1
+                If toks(k).Eq("dbo") AndAlso toks(k + 1).Text = "." Then toks.RemoveRange(k, 2)   ' the one schema
+            Next
             Dim i = 0
             Dim statements = ParseList(toks, i, False)
             Try
@@ -622,10 +654,7 @@ Namespace Global.System.Data.SqlClient
             While i < t.Count
                 Dim k = t(i)
                 Dim isCall = At(t, i + 1) = "("
-                If k.Eq("dbo") AndAlso At(t, i + 1) = "." Then
-                    t.RemoveRange(i, 2)
-                    Continue While
-                ElseIf k.Eq("sys", "INFORMATION_SCHEMA") AndAlso At(t, i + 1) = "." Then
+                If k.Eq("sys", "INFORMATION_SCHEMA") AndAlso At(t, i + 1) = "." Then
                     ' The catalog views are temporary views named sys_columns and so on.
                     t(i) = New Tok("W"c, k.Text & "_" & t(i + 2).Text)
                     t.RemoveRange(i + 1, 2)
@@ -651,6 +680,7 @@ Namespace Global.System.Data.SqlClient
                     Dim replacement As List(Of Tok) = Nothing
                     Select Case k.Text.ToUpperInvariant()
                         Case "ISNULL" : t(i) = New Tok("W"c, "IFNULL")
+                        Case "RIGHT" : t(i) = New Tok("W"c, "TSQL_RIGHT")   ' RIGHT is a join word in SQLite
                         Case "SCOPE_IDENTITY" : t(i) = New Tok("W"c, "last_insert_rowid")
                         Case "GETDATE" : replacement = Cat("datetime('now', 'localtime')")
                         Case "DATEDIFF", "DATEADD", "DATEPART" : t(i + 2) = New Tok("S"c, Quote(t(i + 2).Text))
@@ -718,7 +748,7 @@ Namespace Global.System.Data.SqlClient
                     Dim a = args.Last().FindLastIndex(Function(x) x.Eq("AS"))
                     Return a >= 0 AndAlso Regex.IsMatch(args.Last()(a + 1).Text, "CHAR|TEXT", RegexOptions.IgnoreCase)
                 Case "IFNULL", "COALESCE" : Return args.Any(Function(a) Textual(a, 0))
-                Case "TSQL_CONVERT", "RIGHT", "LEFT", "LTRIM", "RTRIM", "SUBSTRING", "REPLACE", "UPPER", "LOWER" : Return True
+                Case "TSQL_CONVERT", "TSQL_RIGHT", "LEFT", "LTRIM", "RTRIM", "SUBSTRING", "REPLACE", "UPPER", "LOWER" : Return True
             End Select
             Return False
         End Function
@@ -811,7 +841,8 @@ Namespace Global.System.Data.SqlClient
         Private Shared Function ColumnDef(d As List(Of Tok)) As List(Of Tok)
             If d(1).Eq("AS") Then Return Cat(d(0), "GENERATED ALWAYS AS", d.GetRange(2, Close(d, 2) - 1), "STORED")
             Dim typeEnd = If(At(d, 2) = "(", Close(d, 2), 1)
-            Dim out = d.GetRange(0, If(At(d, 3).ToUpperInvariant() = "MAX", 2, typeEnd + 1))   ' SQLite's types take numbers only
+            ' One word, as SQLite keeps "DECIMAL(18,2)" whole as the declared type; (MAX) is left out.
+            Dim out = Cat(d(0), New Tok("W"c, String.Concat(d.GetRange(1, If(At(d, 3).ToUpperInvariant() = "MAX", 1, typeEnd)).Select(Function(x) x.Text))))
             Dim rest = d.Skip(typeEnd + 1).ToList()
             Dim identity = rest.FindIndex(Function(x) x.Eq("IDENTITY"))
             If identity >= 0 Then
