@@ -23,13 +23,7 @@ Namespace Global.System.Data.SqlClient
             connectionText = connectionString
         End Sub
 
-        Public ReadOnly Property Database As String
-
-        Public ReadOnly Property State As ConnectionState
-            Get
-                Return If(Inner Is Nothing, ConnectionState.Closed, ConnectionState.Open)
-            End Get
-        End Property
+        Friend Database As String
 
         Public Sub Open()
             If Inner IsNot Nothing Then Throw New InvalidOperationException("The connection was not closed. The connection's current state is open.")
@@ -56,7 +50,7 @@ Namespace Global.System.Data.SqlClient
             End If
             Close()
             Inner = TSql.OpenFile(file, True)
-            _Database = name
+            Database = name
         End Sub
 
         Public Function BeginTransaction() As SqlTransaction
@@ -113,13 +107,12 @@ Namespace Global.System.Data.SqlClient
     End Class
 
     Public Class SqlParameter
+        ''' <summary>The value is stored by its own type, so the declared type is not kept.</summary>
         Public Sub New(parameterName As String, dbType As SqlDbType)
             Me.ParameterName = parameterName
-            SqlDbType = dbType
         End Sub
 
-        Public Property ParameterName As String
-        Public Property SqlDbType As SqlDbType
+        Friend ReadOnly ParameterName As String
         Public Property Value As Object
         Public Property Precision As Byte
         Public Property Scale As Byte
@@ -142,14 +135,15 @@ Namespace Global.System.Data.SqlClient
         Implements IDisposable
 
         Public Sub New(cmdText As String, connection As SqlConnection, Optional transaction As SqlTransaction = Nothing)
-            CommandText = cmdText
+            commandText = cmdText
             Me.Connection = connection
-            Me.Transaction = transaction
+            Me.transaction = transaction
         End Sub
 
-        Public Property CommandText As String
-        Public Property Connection As SqlConnection
-        Public Property Transaction As SqlTransaction
+        Private ReadOnly commandText As String
+        Friend ReadOnly Connection As SqlConnection
+        Private ReadOnly transaction As SqlTransaction
+        ''' <summary>Kept for the callers: SQLite waits for a locked file on its own.</summary>
         Public Property CommandTimeout As Integer = 30
         Public ReadOnly Property Parameters As New SqlParameterCollection
 
@@ -157,14 +151,14 @@ Namespace Global.System.Data.SqlClient
             If Connection Is Nothing OrElse Connection.Inner Is Nothing Then
                 Throw New InvalidOperationException("ExecuteReader requires an open and available Connection. The connection's current state is closed.")
             End If
-            If Connection.Tran IsNot Transaction Then
+            If Connection.Tran IsNot transaction Then
                 Throw New InvalidOperationException("ExecuteReader requires the command to have a transaction when the connection assigned to the command is in a pending local transaction.")
             End If
             Dim batch As New TSql(Connection)
             For Each p In Parameters.Items
                 batch.SetVariable(If(p.ParameterName.StartsWith("@"), p.ParameterName, "@" & p.ParameterName), p.Value)
             Next
-            batch.Run(CommandText)
+            batch.Run(commandText)
             Return batch
         End Function
 
@@ -224,23 +218,21 @@ Namespace Global.System.Data.SqlClient
 
         Default Public ReadOnly Property Item(name As String) As Object
             Get
-                Return Item(GetOrdinal(name))
+                Return Value(GetOrdinal(name))
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(i As Integer) As Object
-            Get
-                If row Is Nothing Then Throw New InvalidOperationException("Invalid attempt to read when no data is present.")
-                Return row(i)
-            End Get
-        End Property
+        Private Function Value(i As Integer) As Object
+            If row Is Nothing Then Throw New InvalidOperationException("Invalid attempt to read when no data is present.")
+            Return row(i)
+        End Function
 
         Public Function GetString(i As Integer) As String
-            Return DirectCast(Item(i), String)
+            Return DirectCast(Value(i), String)
         End Function
 
         Public Function IsDBNull(i As Integer) As Boolean
-            Return TypeOf Item(i) Is DBNull
+            Return TypeOf Value(i) Is DBNull
         End Function
 
         Public Sub Close()

@@ -102,7 +102,7 @@ Namespace Global.System.Data.SqlClient
                                                          End Function)
             Using cmd = c.CreateCommand()
                 cmd.CommandText = "PRAGMA foreign_keys = ON;
-                    CREATE TEMP VIEW sys_databases AS SELECT value AS name, DB_ID(value) AS database_id FROM json_each(DB_LIST());
+                    CREATE TEMP VIEW sys_databases AS SELECT value COLLATE NOCASE AS name, DB_ID(value) AS database_id FROM json_each(DB_LIST());
                     CREATE TEMP VIEW sys_columns AS SELECT m.rowid AS object_id, p.name COLLATE NOCASE AS name, TYPE_ID(p.type) AS user_type_id,
                         TYPE_ID(p.type) AS system_type_id, CASE WHEN p.""notnull"" OR p.pk THEN 0 ELSE 1 END AS is_nullable
                         FROM main.sqlite_schema m JOIN pragma_table_xinfo(m.name) p WHERE m.type = 'table';
@@ -310,6 +310,7 @@ Namespace Global.System.Data.SqlClient
                 If Not {"DECIMAL", "NUMERIC"}.Contains(reader.GetDataTypeName(i).ToUpperInvariant()) Then Continue For
                 If schema Is Nothing Then schema = reader.GetSchemaTable()
                 Using cmd = conn.Inner.CreateCommand()
+                    cmd.Transaction = conn.Tran?.Inner
                     cmd.CommandText = "SELECT type FROM pragma_table_info($t) WHERE name = $c"
                     cmd.Parameters.AddWithValue("$t", schema.Rows(i)("BaseTableName"))
                     cmd.Parameters.AddWithValue("$c", schema.Rows(i)("BaseColumnName"))
