@@ -78,7 +78,7 @@ Public Class frmDashboard
         ' At 10 counted runs or more, the activation form is shown modally on every start and the
         ' count is no longer increased.
         If registryRunCount >= 10 Then
-            Dim kf As New ActivationForm()
+            Dim kf As New ActivationForm2()
             kf.ShowDialog()
         Else
             ' The new count is written to both the registry and the file, so the two agree on the
@@ -447,7 +447,7 @@ Public Class frmDashboard
         End Select
 
     End Sub
-    Private Sub ReloadDashboard(sender As Object, e As FormClosedEventArgs)
+    Private Async Sub ReloadDashboard(sender As Object, e As FormClosedEventArgs)
         ' The overlay is shown while the page is rebuilt. The call is not awaited, and the next
         ' navigation replaces the document, so the overlay goes with it.
         WebView21.CoreWebView2.ExecuteScriptAsync("
@@ -468,8 +468,11 @@ Public Class frmDashboard
     ")
 
         ' GetHtmlContent calls GetDashboardHtml, so every reload queries the database again.
-        ' Script-added elements such as the auth button are not part of this HTML.
+        ' Script-added elements such as the auth button are not part of this HTML, so they are
+        ' added again after the page loads, as on the first load.
         WebView21.NavigateToString(GetHtmlContent())
+        Await Task.Delay(500)
+        Await UpdateSubscriptionDisplay()
 
     End Sub
 
@@ -895,10 +898,10 @@ table tr:last-child td {
   <span class='nav-text'>فواتير البيع النقدي</span>
 </div>
 
-
-
-
-
+<div class='nav-item' id='user-register' onclick='navigateTo(""user-register"")'>
+  <i class='fas fa-user-plus'></i>
+  <span class='nav-text'>إدارة المستخدمين</span>
+</div>
 
 
         <div class='nav-item' id='reports' onclick='navigateTo(""reports"")'>
@@ -1011,7 +1014,7 @@ table tr:last-child td {
     Private Async Sub heartbeatTimer_Tick(sender As Object, e As EventArgs) Handles heartbeatTimer.Tick
         If UserSession.CurrentUserRole = "Trial" Then
             Dim trialStatus = TrialManager.CheckTrialStatus()
-            If trialStatus <> TrialManager.TrialStatus.Normal Then
+            If trialStatus <> TrialManager.TrialStatus.Valid Then
                 ' The timer is stopped before the modal message, so further ticks cannot run while
                 ' the box is open or during the restart.
                 heartbeatTimer.Stop()

@@ -10,8 +10,8 @@ Imports Microsoft.Web.WebView2.WinForms
 
 Public Class login_email
 
-    Private Const API_URL As String = "https://login.example/api/login.php"
-    Private Const API_KEY As String = "YOUR_API_KEY"
+    Friend Const API_URL As String = "https://login.example/api/login.php"
+    Friend Const API_KEY As String = "YOUR_API_KEY"
 
     ''' <summary> لو الاشتراك انتهى يرجّع تاريخ الانتهاء، غير كده يرجّع Nothing (الدخول مسموح) </summary>
     Private Shared Function SubscriptionExpiredOn(data As JsonElement) As Date?
@@ -34,7 +34,7 @@ Public Class login_email
         Return Nothing
     End Function
 
-    Private Function GetDeviceId() As String
+    Friend Shared Function GetDeviceId() As String
         Try
             Dim searcher As New ManagementObjectSearcher("SELECT ProcessorId FROM Win32_Processor")
             For Each mo As ManagementObject In searcher.Get()
@@ -47,7 +47,7 @@ Public Class login_email
         Return Environment.MachineName
     End Function
 
-    Private Function CalculateHmac(data As String, key As String) As String
+    Friend Shared Function CalculateHmac(data As String, key As String) As String
         Dim keyBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(key)
         Dim dataBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(data)
 
@@ -293,7 +293,6 @@ Public Class login_email
                             End If
                         End If
                         UserSession.CurrentUserId = userId
-                        UserSession.CurrentUserId = data.GetProperty("email").GetString()
                         UserSession.CurrentUserRole = data.GetProperty("role").GetString()
 
                         Dim endDateProp As Text.Json.JsonElement
