@@ -504,6 +504,10 @@ Public Class frmPrintLoanReport
                 style='background-color:#337ab7;color:white;padding:2mm 5mm;border:none;border-radius:3px;'>
             طباعة التقرير
         </button>
+        <button onclick=""window.chrome.webview.postMessage('sendToWhatsApp')""
+                style='background-color:#25d366;color:white;padding:2mm 5mm;border:none;border-radius:3px;'>
+            إرسال عبر واتساب
+        </button>
     </div>
 </body>
 </html>"

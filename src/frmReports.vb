@@ -725,6 +725,8 @@ WHERE YEAR(l.PurchaseDate) = YEAR(GETDATE())")
   <div class='section-header'>
     <h2>تقرير مفصل لكل زبون</h2>
     <button class='btn btn-print no-print' onclick='printSection(""detailedCustomers"")'>🖨️ طباعة التقرير</button>
+    <button class='btn no-print' onclick='window.chrome.webview.postMessage(""loadCustomerReport"")'>🔄 تحديث التقرير</button>
+    <button class='btn no-print' onclick='exportToExcel()'>📥 تصدير إلى Excel</button>
   </div>
   {{DETAILED_CUSTOMERS}}
 </div>

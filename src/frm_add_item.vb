@@ -446,7 +446,7 @@ Public Class frm_add_item
                 tableContent.Append($"<td>{reader("salePrice")}</td>")
                 tableContent.Append($"<td>{safeText("supplier")}</td>")
                 tableContent.Append($"<td>{safeText("notes")}</td>")
-                tableContent.Append("<td><button type='button' class='action-btn edit-btn' onclick='editItem(this)'>تعديل</button></td>")
+                tableContent.Append($"<td><button type='button' class='action-btn edit-btn' onclick='editItem(this)'>تعديل</button><button type='button' class='action-btn delete-btn' onclick='deleteItem({reader("id")})'>حذف</button></td>")
                 tableContent.Append("</tr>")
                 rowIndex += 1
             End While
