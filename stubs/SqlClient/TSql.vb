@@ -138,14 +138,12 @@ Namespace Global.System.Data.SqlClient
             Return s.Substring(Math.Max(0, s.Length - Math.Max(0, n)))
         End Function
 
+        ''' <summary>DATEDIFF(DAY, a, b): the midnights crossed from a to b.</summary>
         Private Shared Function DateDifference(unit As Object, first As Object, second As Object) As Object
             Dim a = AsDate(first), b = AsDate(second)
             If Not a.HasValue OrElse Not b.HasValue Then Return DBNull.Value
-            Select Case unit.ToString().ToLowerInvariant()
-                Case "year", "yy", "yyyy" : Return b.Value.Year - a.Value.Year
-                Case "month", "mm", "m" : Return (b.Value.Year - a.Value.Year) * 12 + b.Value.Month - a.Value.Month
-                Case Else : Return CLng((b.Value.Date - a.Value.Date).TotalDays)
-            End Select
+            If Not {"day", "dd", "d"}.Contains(unit.ToString().ToLowerInvariant()) Then Throw New ArgumentException("DATEDIFF counts days only here.")
+            Return CLng((b.Value.Date - a.Value.Date).TotalDays)
         End Function
 
         ''' <summary>CONVERT(varchar, x, style): style 1 of money is 1,234.50; 111 of a date is yyyy/mm/dd.</summary>
@@ -155,7 +153,6 @@ Namespace Global.System.Data.SqlClient
             If TypeOf value Is Long OrElse TypeOf value Is Double Then Return Convert.ToDecimal(value).ToString(If(n = 1, "#,0.00", "0.00"), Invariant)
             Dim d = AsDate(value)
             If d.HasValue AndAlso n = 111 Then Return d.Value.ToString("yyyy/MM/dd", Invariant)
-            If d.HasValue AndAlso n = 1 Then Return d.Value.ToString("MM/dd/yy", Invariant)
             Return value.ToString()
         End Function
 
@@ -659,7 +656,7 @@ Namespace Global.System.Data.SqlClient
                     ' The catalog views are temporary views named sys_columns and so on.
                     t(i) = New Tok("W"c, k.Text & "_" & t(i + 2).Text)
                     t.RemoveRange(i + 1, 2)
-                ElseIf k.Eq("WITH") AndAlso isCall AndAlso t(i + 2).Eq("UPDLOCK", "HOLDLOCK", "NOLOCK", "ROWLOCK", "TABLOCK", "XLOCK", "READPAST") Then
+                ElseIf k.Eq("WITH") AndAlso isCall AndAlso t(i + 2).Eq("UPDLOCK", "HOLDLOCK", "NOLOCK", "ROWLOCK") Then
                     t.RemoveRange(i, Close(t, i + 1) - i + 1)   ' lock hints: SQLite locks the whole file
                     Continue While
                 ElseIf k.Kind = "V"c AndAlso k.Text.Equals("@@ROWCOUNT", StringComparison.OrdinalIgnoreCase) Then
@@ -684,7 +681,7 @@ Namespace Global.System.Data.SqlClient
                         Case "RIGHT" : t(i) = New Tok("W"c, "TSQL_RIGHT")   ' RIGHT is a join word in SQLite
                         Case "SCOPE_IDENTITY" : t(i) = New Tok("W"c, "last_insert_rowid")
                         Case "GETDATE" : replacement = Cat("datetime('now', 'localtime')")
-                        Case "DATEDIFF", "DATEADD", "DATEPART" : t(i + 2) = New Tok("S"c, Quote(t(i + 2).Text))
+                        Case "DATEDIFF" : t(i + 2) = New Tok("S"c, Quote(t(i + 2).Text))   ' the date part as text
                         Case "CAST"
                             Dim a = args.Last().FindLastIndex(Function(x) x.Eq("AS"))
                             If a >= 0 AndAlso args.Last()(a + 1).Eq("DATE", "DATETIME") Then replacement = Cat(args.Last()(a + 1).Text.ToLowerInvariant(), "(", args.Last().Take(a), ")")
