@@ -109,7 +109,7 @@ Namespace Global.System.Data.SqlClient
                     CREATE TEMP VIEW sys_foreign_keys AS SELECT j.value COLLATE NOCASE AS name, m.rowid AS parent_object_id
                         FROM main.sqlite_schema m JOIN json_each(FK_NAMES(m.sql)) j WHERE m.type = 'table';
                     CREATE TEMP VIEW INFORMATION_SCHEMA_COLUMNS AS SELECT 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME,
-                        p.name COLLATE NOCASE AS COLUMN_NAME, lower(p.type) AS DATA_TYPE, CASE WHEN p.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE
+                        p.name COLLATE NOCASE AS COLUMN_NAME, TYPE_NAME(TYPE_ID(p.type)) AS DATA_TYPE, CASE WHEN p.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE
                         FROM main.sqlite_schema m JOIN pragma_table_xinfo(m.name) p WHERE m.type = 'table';
                     CREATE TEMP VIEW sys_dm_exec_sessions AS SELECT NULL AS session_id, NULL AS database_id WHERE 0;"
                 cmd.ExecuteNonQuery()
@@ -879,7 +879,7 @@ Namespace Global.System.Data.SqlClient
             Dim d = Lex(sql.Rows(0)(0).ToString())
             Dim open = d.FindIndex(Function(x) x.Text = "(")
             Dim parts = Split(d, open + 1, Close(d, open))
-            Dim name = t(5).Bare
+            Dim name = If(t.Count > 5, t(5).Bare, "")
             Dim constraintAt = parts.FindIndex(Function(p) p(0).Eq("CONSTRAINT") AndAlso p(1).Bare.Equals(name, StringComparison.OrdinalIgnoreCase))
             If t(3).Eq("ADD") Then
                 If constraintAt >= 0 Then Throw New SqlException($"There is already an object named '{name}' in the database.", 2714)
