@@ -3,7 +3,6 @@
 ' machine: each database is a SQLite file <LocalApplicationData>/Welbedor pro/SqlServer/<name>.db,
 ' reached through Microsoft.Data.Sqlite; the T-SQL text is run by TSql.vb.
 Imports System.Data.Common
-Imports System.IO
 Imports Microsoft.Data.Sqlite
 
 Namespace Global.System.Data.SqlClient

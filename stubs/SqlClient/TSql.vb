@@ -784,7 +784,7 @@ Namespace Global.System.Data.SqlClient
         Private Sub Update(t As List(Of Tok))
             Dim setAt = Find(t, 0, "SET"), outAt = Find(t, setAt, "OUTPUT"), fromAt = Find(t, setAt, "FROM"), whereAt = Find(t, setAt, "WHERE")
             Dim clauseEnd = Function(start As Integer) {outAt, fromAt, whereAt, t.Count}.Where(Function(x) x > start).Min()
-            Dim table = t(1), aliasTok As Tok = Nothing
+            Dim table = t(1), targetAlias As Tok = Nothing
             Dim from As List(Of Tok) = If(fromAt < 0, Nothing, t.GetRange(fromAt + 1, clauseEnd(fromAt) - fromAt - 1))
             Dim where = If(whereAt < 0, Nothing, t.GetRange(whereAt + 1, clauseEnd(whereAt) - whereAt - 1))
             If from IsNot Nothing Then
@@ -792,7 +792,7 @@ Namespace Global.System.Data.SqlClient
                 Dim named = If(k < from.Count AndAlso from(k).Kind = "W"c AndAlso Not from(k).Eq("JOIN", "INNER", "LEFT", "ON", "CROSS"), from(k), from(0))
                 If named.Bare.Equals(table.Bare, StringComparison.OrdinalIgnoreCase) OrElse from(0).Bare.Equals(table.Bare, StringComparison.OrdinalIgnoreCase) Then
                     table = from(0)
-                    aliasTok = named
+                    targetAlias = named
                     k = If(named Is from(0), 1, k + 1)
                     If from(k).Eq("INNER") Then k += 1
                     Dim onAt = Find(from, k, "ON")
@@ -809,7 +809,7 @@ Namespace Global.System.Data.SqlClient
                                                                                Dim eq = Find(a, 0, "=")
                                                                                Return Cat(a(eq - 1), "=", AsColumn(a.Skip(eq + 1).ToList(), table.Bare, a(eq - 1).Bare))
                                                                            End Function), ",")
-            Dim target = Cat(table, If(aliasTok Is Nothing OrElse aliasTok Is table, Nothing, Cat("AS", aliasTok)))
+            Dim target = Cat(table, If(targetAlias Is Nothing OrElse targetAlias Is table, Nothing, Cat("AS", targetAlias)))
             Dim whereClause = If(where Is Nothing, Nothing, Cat("WHERE", where))
             If outAt < 0 Then
                 Counted(Sqlite(Translate(Cat("UPDATE", target, "SET", sets, If(from Is Nothing, Nothing, Cat("FROM", from)), whereClause))))
