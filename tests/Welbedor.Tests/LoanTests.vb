@@ -1,0 +1,143 @@
+Imports System.Globalization
+Imports System.Reflection
+Imports System.Text.Json
+Imports Microsoft.Data.Sqlite
+Imports Microsoft.Web.WebView2.Core
+
+''' <summary>Installment sales: new, printed and edited loans (frmLoanEntry), and paying installments.</summary>
+Public Class LoanTests
+    Inherits ProgramTest
+
+    Private Const Paid As String = "مدفوع"
+    Private Const Unpaid As String = "غير مدفوع"
+    Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
+
+    ' From login to the dashboard with a free trial, then items in stock: 1 ثلاجة (3 at 1200), 2 غسالة (5 at 700).
+    Private Function Dashboard() As frmDashboard
+        StartProgram()
+        WaitForLine("[frmLogin] page: ")
+        Send("""{\""action\"":\""trial\""}""").Wait()
+        Dim board = OpenForm(Of frmDashboard)()
+        WaitForLine("[frmDashboard] page: ")
+        Sql("INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('ثلاجة', 3, 900, 1200), ('غسالة', 5, 500, 700)")
+        Return board
+    End Function
+
+    ' The sidebar item id, as the dashboard's navigateTo posts it, and the form it opens.
+    Private Function Open(Of T As Form)(id As String) As T
+        Dim pages = Count("[" & GetType(T).Name & "] page: ")
+        Send("frmDashboard """ & id & """").Wait()
+        Dim form = OpenForm(Of T)()
+        WaitFor(Function() Count("[" & GetType(T).Name & "] page: ") > pages, "the page of " & GetType(T).Name)
+        Return form
+    End Function
+
+    Private Function Count(start As String) As Integer
+        Return Printed().Count(Function(l) l.StartsWith(start))
+    End Function
+
+    ' The HTML the form handed to its WebView2, names decoded.
+    Private Function PageOf(form As Form) As String
+        Return OnUi(Function()
+                        Dim view = form.Controls.OfType(Of Microsoft.Web.WebView2.WinForms.WebView2)().First()
+                        Return Net.WebUtility.HtmlDecode(CStr(GetType(CoreWebView2).GetField("html", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(view.CoreWebView2)))
+                    End Function)
+    End Function
+
+    ' Rows of the query, columns joined with "|".
+    Private Function Sql(query As String) As List(Of String)
+        Dim rows As New List(Of String)
+        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False")
+            db.Open()
+            Using cmd As New SqliteCommand(query, db), r = cmd.ExecuteReader()
+                Do
+                    While r.Read()
+                        rows.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i), Inv))))
+                    End While
+                Loop While r.NextResult()
+            End Using
+        End Using
+        Return rows
+    End Function
+
+    Private Shared Function Day(months As Integer) As String
+        Return Date.Today.AddMonths(months).ToString("yyyy/MM/dd", CultureInfo.InvariantCulture)
+    End Function
+
+    ' A schedule row as the page's saveData sends it.
+    Private Function Row(amount As Decimal, due As String, Optional status As String = Unpaid, Optional id As Integer = 0) As Object
+        Dim text = amount.ToString("0.00", Inv)
+        Return New With {.id = id, .index = "1", .amount = text, .payDate = due, .dueDate = due, .status = status,
+                         .statusClass = If(status = Paid, "status-paid", "status-unpaid")}
+    End Function
+
+    ' The down payment on today's date, then the monthly rows from next month, as distributeLoan builds them.
+    Private Function Schedule(received As Decimal, ParamArray monthly As Decimal()) As Object()
+        Dim rows As New List(Of Object)
+        If received > 0 Then rows.Add(Row(received, Day(0), Paid))
+        rows.AddRange(monthly.Select(Function(a, i) Row(a, Day(i + 1))))
+        Return rows.ToArray()
+    End Function
+
+    Private Shared Function Item(id As Integer, quantity As Integer) As Object
+        Return New With {.id = id, .name = If(id = 1, "ثلاجة", "غسالة"), .quantity = quantity, .price = If(id = 1, 1200, 700)}
+    End Function
+
+    ' The message saveData posts: {action, data: {customer, guarantor, loan, installments, items}}.
+    Private Function LoanMessage(total As Decimal, received As Decimal, installments As Object(), items As Object(), Optional action As String = "saveLoan") As String
+        Dim loan = New With {
+            .purchaseDate = Date.Today.ToString("yyyy-MM-dd", Inv), .dueDate = Date.Today.ToString("yyyy-MM-dd", Inv),
+            .endDate = Date.Today.AddMonths(installments.Length).ToString("yyyy-MM-dd", Inv), .distributionType = "monthly",
+            .monthlyValue = "500", .monthsCount = CStr(installments.Length - If(received > 0, 1, 0)), .freeAmount = "",
+            .totalAmount = total.ToString(Inv), .receivedAmount = received.ToString(Inv), .remainingAmount = (total - received).ToString(Inv)}
+        Return JsonSerializer.Serialize(New With {.action = action, .data = New With {
+            .customer = New With {.name = "أحمد علي", .phone = "07701234567", .nationalId = "1990", .address = "بغداد"},
+            .guarantor = New With {.name = "سعد حسن", .phone = "07709876543", .nationalId = "", .address = ""},
+            .loan = loan, .installments = installments, .items = items}})
+    End Function
+
+    ' The page posts the message; the box the form shows is answered and returned.
+    Private Function Post(form As String, message As String) As String
+        Dim sent = Send(form & " " & message)
+        Dim box = AnswerMessageBox()
+        sent.Wait()
+        Return box
+    End Function
+
+    <Fact>
+    Public Sub J16_New_loan_saves_customer_guarantor_items_and_schedule_and_takes_the_items_from_stock()
+        Dashboard()
+        Open(Of frmLoanEntry)("add-loan")
+        Send("frmLoanEntry {""action"":""htmlLoaded""}").Wait()
+
+        Dim box = Post("frmLoanEntry", LoanMessage(2400, 400, Schedule(400, 500, 500, 500, 500), {Item(1, 2)}))
+        Assert.Equal("نجاح: تم حفظ بيانات القسط بنجاح", box)
+        Assert.Equal({"1|أحمد علي|07701234567|1990|بغداد"}, Sql("SELECT CustomerID, Name, Phone, NationalID, Address FROM Customers"))
+        Assert.Equal({"1|سعد حسن|07709876543||"}, Sql("SELECT GuarantorID, Name, Phone, NationalID, Address FROM Guarantors"))
+        Assert.Equal({"1|1|1|monthly|500|4|2400|400|2000"}, Sql("SELECT LoanID, CustomerID, GuarantorID, DistributionType, MonthlyValue, MonthsCount, TotalAmount, ReceivedAmount, RemainingAmount FROM Loans"))
+        ' The down payment is stored paid on its date; the months open.
+        Dim d = Function(m As Integer) Day(m).Replace("/", "-")
+        Assert.Equal({$"400|{d(0)}|{d(0)}|{Paid}|400", $"500|{d(1)}||{Unpaid}|0", $"500|{d(2)}||{Unpaid}|0", $"500|{d(3)}||{Unpaid}|0", $"500|{d(4)}||{Unpaid}|0"},
+                     Sql("SELECT Amount, DueDate, PayDate, Status, PaidAmount FROM Installments WHERE LoanID = 1 ORDER BY InstallmentID"))
+        Assert.Equal({"1|ثلاجة|2|1200|2400|900"}, Sql("SELECT ItemID, MaterialName, Quantity, UnitPrice, TotalPrice, PurchasePrice FROM LoanItems"))
+        Assert.Equal({"1", "5"}, Sql("SELECT quantity FROM add_item ORDER BY id"))
+        ' The form comes back blank for the next loan.
+        WaitFor(Function() Count("[frmLoanEntry] page: ") = 2, "the blank form")
+    End Sub
+
+    <Fact>
+    Public Sub J17_Save_and_print_opens_the_report_of_the_new_loan()
+        Dashboard()
+        Open(Of frmLoanEntry)("add-loan")
+        Dim box = Post("frmLoanEntry", LoanMessage(1400, 0, Schedule(0, 700, 700), {Item(2, 2)}, "saveAndPrintLoan"))
+        Assert.Equal("نجاح: تم حفظ بيانات القسط بنجاح", box)
+        Dim report = OpenForm(Of frmPrintLoanReport)()
+        WaitForLine("[frmPrintLoanReport] page: ")
+        Dim page = PageOf(report)
+        Assert.Contains("أحمد علي", page)
+        Assert.Contains("غسالة", page)
+        Assert.Contains("1,400", page)
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(page, "<td class='unpaid'>" & Unpaid & "</td>").Count)
+        Assert.Equal({"1|1400|3"}, Sql("SELECT LoanID, TotalAmount, (SELECT quantity FROM add_item WHERE id = 2) FROM Loans"))
+    End Sub
+End Class
