@@ -140,4 +140,61 @@ Public Class LoanTests
         Assert.Equal(2, Text.RegularExpressions.Regex.Matches(page, "<td class='unpaid'>" & Unpaid & "</td>").Count)
         Assert.Equal({"1|1400|3"}, Sql("SELECT LoanID, TotalAmount, (SELECT quantity FROM add_item WHERE id = 2) FROM Loans"))
     End Sub
+
+    ' Loan 1 saved through add-loan: 2400 for two ثلاجة, 400 down, four months of 500 (installments 1 to 5).
+    Private Function SavedLoan() As frmLoanEntry
+        Dashboard()
+        Dim entry = Open(Of frmLoanEntry)("add-loan")
+        Post("frmLoanEntry", LoanMessage(2400, 400, Schedule(400, 500, 500, 500, 500), {Item(1, 2)}))
+        Return entry
+    End Function
+
+    ' The dashboard's "print-loan" asks for the loan id in an InputBox (Mono's is a plain Form).
+    Private Function OpenLoan(id As String) As frmLoanEntry
+        Dim pages = Count("[frmLoanEntry] page: ")
+        Dim sent = Send("frmDashboard ""print-loan""")
+        Dim ask As Form = Nothing
+        WaitFor(Function()
+                    ask = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = "تعديل فاتورة قسط" AndAlso f.Visible)
+                    Return ask IsNot Nothing
+                End Function, "the loan id box")
+        OnUi(Sub()
+                 ask.Controls.OfType(Of TextBox)().Single().Text = id
+                 ask.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+             End Sub)
+        sent.Wait()
+        Dim entry = OpenForm(Of frmLoanEntry)()
+        WaitFor(Function() Count("[frmLoanEntry] page: ") > pages, "the loan's page")
+        Return entry
+    End Function
+
+    <Fact>
+    Public Sub J18_Edit_keeps_the_paid_installments_spreads_the_rest_and_rebalances_stock()
+        SavedLoan()
+        OnUi(Sub() frmUnpaidLoans.PayInstallmentInFull("Server=.;Database=Welbedor_pro;Integrated Security=True;", 2, 500))
+        OpenLoan("1")
+
+        Send("frmLoanEntry {""action"":""htmlLoaded""}").Wait()
+        Dim fill = WaitForLine("[frmLoanEntry] script: ")
+        Assert.Contains("document.getElementById('customerPhone').value = ""07701234567"";", fill)
+        Assert.Contains("document.getElementById('totalAmount').value = '2400.00'", fill)
+        Assert.Contains(", 2, 1200.00, 2400.00);", fill)
+        Assert.Contains($"addLoadedInstallment(1, '400.00', '{Day(0)}', '{Day(0)}', '{Paid}', true, true);", fill)
+        Assert.Contains($"addLoadedInstallment(2, '500.00', '{Day(0)}', '{Day(1)}', '{Paid}', true, false);", fill)
+        Assert.Contains($"addLoadedInstallment(3, '500.00', '', '{Day(2)}', '{Unpaid}', false, false);", fill)
+        Assert.Contains("lockPaidSchedule();", fill)
+
+        ' One ثلاجة less, two غسالة more: 2600; the paid 900 stays, 1700 goes on the open months.
+        Dim rows = {Row(400, Day(0), Paid, 1), Row(500, Day(1), Paid, 2), Row(500, Day(2)), Row(500, Day(3)), Row(500, Day(4)), Row(200, Day(5))}
+        Dim box = Post("frmLoanEntry", LoanMessage(2600, 400, rows, {Item(1, 1), Item(2, 2)}))
+        Assert.Equal("نجاح: تم حفظ بيانات القسط بنجاح", box)
+
+        Assert.Equal({"2600|900|1700"}, Sql("SELECT TotalAmount, ReceivedAmount, RemainingAmount FROM Loans"))
+        Dim d = Function(m As Integer) Day(m).Replace("/", "-")
+        Assert.Equal({$"1|400|{d(0)}|{Paid}", $"2|500|{d(1)}|{Paid}", $"6|500|{d(2)}|{Unpaid}", $"7|500|{d(3)}|{Unpaid}", $"8|500|{d(4)}|{Unpaid}", $"9|200|{d(5)}|{Unpaid}"},
+                     Sql("SELECT InstallmentID, Amount, DueDate, Status FROM Installments ORDER BY InstallmentID"))
+        Assert.Equal({"2|500"}, Sql("SELECT InstallmentID, Amount FROM PaymentHistory"))
+        Assert.Equal({"1|1|900", "2|2|500"}, Sql("SELECT ItemID, Quantity, PurchasePrice FROM LoanItems ORDER BY ItemID"))
+        Assert.Equal({"2", "3"}, Sql("SELECT quantity FROM add_item ORDER BY id"))
+    End Sub
 End Class
