@@ -197,4 +197,71 @@ Public Class LoanTests
         Assert.Equal({"1|1|900", "2|2|500"}, Sql("SELECT ItemID, Quantity, PurchasePrice FROM LoanItems ORDER BY ItemID"))
         Assert.Equal({"2", "3"}, Sql("SELECT quantity FROM add_item ORDER BY id"))
     End Sub
+
+    ' زيد's loan of 2400: 1 paid 300 two days ago, 2 open 700 yesterday, 3 open 700 today, 4 partly paid (200 of 700) next month.
+    Private Sub Installments()
+        Dim d = Function(days As Integer) "'" & Date.Today.AddDays(days).ToString("yyyy-MM-dd", Inv) & "'"
+        Sql($"INSERT INTO Customers (Name, Phone) VALUES ('زيد', '07700000001');
+              INSERT INTO Loans (CustomerID, TotalAmount, ReceivedAmount, RemainingAmount) VALUES (1, 2400, 500, 1900);
+              INSERT INTO Installments (LoanID, Amount, DueDate, PayDate, Status, PaidAmount) VALUES
+                (1, 300, {d(-2)}, {d(-2)}, '{Paid}', 300), (1, 700, {d(-1)}, NULL, '{Unpaid}', 0),
+                (1, 700, {d(0)}, NULL, '{Unpaid}', 0), (1, 700, {d(31)}, NULL, 'جزئي', 200);")
+    End Sub
+
+    Private Function ListedIds(form As Form) As String()
+        Return Text.RegularExpressions.Regex.Matches(PageOf(form), "<tr data-id='(\d+)'").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+
+    ' The page's payLoan posts {action, installmentId, remaining, name}; the box is answered; the page is rebuilt.
+    Private Function PayFromPage(form As Form, id As Integer, remaining As String) As String
+        Dim pages = Count("[" & form.Name & "] page: ")
+        Dim box = Post(form.Name, $"{{""action"":""markPaid"",""installmentId"":{id},""remaining"":""{remaining}"",""name"":""زيد""}}")
+        WaitFor(Function() Count("[" & form.Name & "] page: ") > pages, "the rebuilt page")
+        Return box
+    End Function
+
+    Private Sub AssertPaidInFull(id As Integer, paidNow As Decimal, type As String, received As Decimal)
+        Dim today = Date.Today.ToString("yyyy-MM-dd", Inv)
+        Assert.Equal({$"{Paid}|{today}"}, Sql($"SELECT Status, PayDate FROM Installments WHERE InstallmentID = {id} AND PaidAmount = Amount"))
+        Assert.Equal({$"1|{paidNow.ToString(Inv)}|{type}|0"}, Sql($"SELECT LoanID, Amount, PaymentType, IsExcessPayment FROM PaymentHistory WHERE InstallmentID = {id} AND date(PaymentDate) = '{today}'"))
+        Assert.Equal({$"{received.ToString(Inv)}|{(2400 - received).ToString(Inv)}"}, Sql("SELECT ReceivedAmount, RemainingAmount FROM Loans"))
+    End Sub
+
+    <Fact>
+    Public Sub J19_Payments_lists_every_open_installment_by_due_date_and_pays_one_in_full()
+        Dashboard()
+        Installments()
+        Dim payment = Open(Of frmPayment)("payments")
+        Assert.Equal({"2", "3", "4"}, ListedIds(payment))
+        Assert.Contains("جزئي (مدفوع 200 من 700)", PageOf(payment))
+
+        Assert.Equal("نجاح: تم تحديث حالة القسط للزبون (زيد) إلى مدفوع", PayFromPage(payment, 4, "500"))
+        AssertPaidInFull(4, 500, "جزئي", 1000)
+        Assert.Equal({"2", "3"}, ListedIds(payment))
+    End Sub
+
+    <Fact>
+    Public Sub J20_Todays_installments_lists_those_due_today_and_pays_one_in_full()
+        Dashboard()
+        Installments()
+        Dim today = Open(Of frmUnpaidLoans)("unpaid-loans")
+        Assert.Equal({"3"}, ListedIds(today))
+
+        Assert.Equal("نجاح: تم تحديث حالة القسط للزبون (زيد) إلى مدفوع", PayFromPage(today, 3, "700"))
+        AssertPaidInFull(3, 700, "كامل", 1200)
+        Assert.Empty(ListedIds(today))
+    End Sub
+
+    <Fact>
+    Public Sub J21_Overdue_installments_lists_those_past_due_and_pays_one_in_full()
+        Dashboard()
+        Installments()
+        Dim overdue = Open(Of frmOverdueLoans)("overdue-loans")
+        Assert.Equal({"2"}, ListedIds(overdue))
+        Assert.Contains("<td class='late-days'>1 يوم</td>", PageOf(overdue))
+
+        Assert.Equal("نجاح: تم تحديث حالة القسط للزبون (زيد) إلى مدفوع", PayFromPage(overdue, 2, "700"))
+        AssertPaidInFull(2, 700, "كامل", 1200)
+        Assert.Empty(ListedIds(overdue))
+    End Sub
 End Class
