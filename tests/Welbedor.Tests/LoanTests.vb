@@ -198,6 +198,82 @@ Public Class LoanTests
         Assert.Equal({"2", "3"}, Sql("SELECT quantity FROM add_item ORDER BY id"))
     End Sub
 
+    ' A refused save: the box, the page unlocked with saveFailed, and the transaction rolled back.
+    Private Sub AssertRefused(box As String, reason As String)
+        Assert.StartsWith("خطأ: خطأ أثناء حفظ البيانات: ", box)
+        Assert.Contains(reason, box)
+        Assert.Equal("[frmLoanEntry] message: {""action"":""saveFailed""}", WaitForLine("[frmLoanEntry] message: "))
+    End Sub
+
+    <Theory>
+    <InlineData("total", "الأقساط لا تطابق الإجمالي أو المبلغ الواصل")>
+    <InlineData("down payment", "الأقساط لا تطابق الإجمالي أو المبلغ الواصل")>
+    <InlineData("due date", "تاريخ الاستحقاق غير صالح: 2")>
+    <InlineData("no data", "لا توجد بيانات للحفظ")>
+    <InlineData("no schedule", "")>
+    Public Sub New_loan_is_refused_whole_when_its_schedule_or_data_does_not_hold(fault As String, reason As String)
+        Dashboard()
+        Open(Of frmLoanEntry)("add-loan")
+        Dim message As String
+        Select Case fault
+            Case "total" ' the rows add up to 2300, not 2400
+                message = LoanMessage(2400, 400, Schedule(400, 500, 500, 500, 400), {Item(1, 2)})
+            Case "down payment" ' 400 received but no paid row for it
+                message = LoanMessage(2400, 400, Schedule(0, 500, 500, 500, 500, 400), {Item(1, 2)})
+            Case "due date" ' the page sends yyyy/MM/dd
+                message = LoanMessage(2400, 0, {Row(1200, Day(1)), Row(1200, Day(2).Replace("/", "-"))}, {Item(1, 2)})
+            Case "no data"
+                message = "{""action"":""saveLoan"",""data"":null}"
+            Case Else
+                message = LoanMessage(2400, 0, {}, {Item(1, 2)}).Replace("""installments"":[],", "")
+        End Select
+        AssertRefused(Post("frmLoanEntry", message), reason)
+        Assert.Equal({"0|0|0|0|0|3"}, Sql("SELECT (SELECT COUNT(*) FROM Customers), (SELECT COUNT(*) FROM Guarantors), (SELECT COUNT(*) FROM Loans),
+                                                  (SELECT COUNT(*) FROM Installments), (SELECT COUNT(*) FROM LoanItems), (SELECT quantity FROM add_item WHERE id = 1)"))
+    End Sub
+
+    <Fact>
+    Public Sub Stock_guard_refuses_more_than_in_stock_and_an_edit_counts_the_loans_own_quantity()
+        SavedLoan() ' ثلاجة: 2 on loan 1, 1 left
+        AssertRefused(Post("frmLoanEntry", LoanMessage(1200, 0, Schedule(0, 1200), {Item(1, 2)})), "الكمية في المخزن لا تكفي للمادة (ثلاجة). المتوفر: 1، المطلوب: 2")
+        Assert.Equal({"1|1"}, Sql("SELECT (SELECT COUNT(*) FROM Loans), (SELECT quantity FROM add_item WHERE id = 1)"))
+
+        ' The same amounts and schedule, one ثلاجة more: the 2 the loan holds plus the 1 in stock cover 3.
+        OpenLoan("1")
+        Dim same = {Row(400, Day(0), Paid, 1), Row(500, Day(1), Unpaid, 2), Row(500, Day(2), Unpaid, 3), Row(500, Day(3), Unpaid, 4), Row(500, Day(4), Unpaid, 5)}
+        Assert.Equal("نجاح: تم حفظ بيانات القسط بنجاح", Post("frmLoanEntry", LoanMessage(2400, 400, same, {Item(1, 3)})))
+        Assert.Equal({"3|0"}, Sql("SELECT (SELECT Quantity FROM LoanItems), (SELECT quantity FROM add_item WHERE id = 1)"))
+        Assert.Equal({"1", "2", "3", "4", "5"}, Sql("SELECT InstallmentID FROM Installments ORDER BY InstallmentID"))
+
+        AssertRefused(Post("frmLoanEntry", LoanMessage(2400, 400, same, {Item(1, 4)})), "المتوفر: 3، المطلوب: 4")
+        Assert.Equal({"3|0"}, Sql("SELECT (SELECT Quantity FROM LoanItems), (SELECT quantity FROM add_item WHERE id = 1)"))
+    End Sub
+
+    <Fact>
+    Public Sub Edit_without_payments_replaces_the_whole_schedule_down_payment_included()
+        SavedLoan()
+        OpenLoan("1")
+        Dim box = Post("frmLoanEntry", LoanMessage(2400, 600, Schedule(600, 500, 500, 500, 300), {Item(1, 2)}))
+        Assert.Equal("نجاح: تم حفظ بيانات القسط بنجاح", box)
+        Assert.Equal({"2400|600|1800"}, Sql("SELECT TotalAmount, ReceivedAmount, RemainingAmount FROM Loans"))
+        Assert.Equal({$"6|600|{Paid}", $"7|500|{Unpaid}", $"8|500|{Unpaid}", $"9|500|{Unpaid}", $"10|300|{Unpaid}"},
+                     Sql("SELECT InstallmentID, Amount, Status FROM Installments ORDER BY InstallmentID"))
+        Assert.Equal({"1"}, Sql("SELECT quantity FROM add_item WHERE id = 1"))
+    End Sub
+
+    <Fact>
+    Public Sub Edit_with_payments_refuses_a_total_below_the_paid_and_open_rows_off_the_rest()
+        SavedLoan()
+        OnUi(Sub() frmUnpaidLoans.PayInstallmentInFull("Server=.;Database=Welbedor_pro;Integrated Security=True;", 2, 500))
+        OpenLoan("1")
+        Dim kept = {Row(400, Day(0), Paid, 1), Row(500, Day(1), Paid, 2)}
+        AssertRefused(Post("frmLoanEntry", LoanMessage(800, 400, kept, {Item(1, 2)})), "الإجمالي الجديد (800) أقل من مبالغ الأقساط المدفوعة (900)")
+        ' 1500 is left after the paid 900; these rows carry 1400.
+        Dim rows = kept.Concat({Row(500, Day(2)), Row(500, Day(3)), Row(400, Day(4))}).ToArray()
+        AssertRefused(Post("frmLoanEntry", LoanMessage(2400, 400, rows, {Item(1, 2)})), "هذا القسط عليه دفعات والأقساط لا تطابق المبلغ الباقي")
+        Assert.Equal({"2400|900|1500|5|1"}, Sql("SELECT TotalAmount, ReceivedAmount, RemainingAmount, (SELECT COUNT(*) FROM Installments), (SELECT quantity FROM add_item WHERE id = 1) FROM Loans"))
+    End Sub
+
     ' زيد's loan of 2400: 1 paid 300 two days ago, 2 open 700 yesterday, 3 open 700 today, 4 partly paid (200 of 700) next month.
     Private Sub Installments()
         Dim d = Function(days As Integer) "'" & Date.Today.AddDays(days).ToString("yyyy-MM-dd", Inv) & "'"
@@ -263,5 +339,22 @@ Public Class LoanTests
         Assert.Equal("نجاح: تم تحديث حالة القسط للزبون (زيد) إلى مدفوع", PayFromPage(overdue, 2, "700"))
         AssertPaidInFull(2, 700, "كامل", 1200)
         Assert.Empty(ListedIds(overdue))
+    End Sub
+
+    <Fact>
+    Public Sub Pay_in_full_refuses_an_installment_changed_or_paid_since_the_page_was_shown()
+        Dashboard()
+        Installments()
+        Dim today = Open(Of frmUnpaidLoans)("unpaid-loans")
+        Sql("UPDATE Installments SET Amount = 800 WHERE InstallmentID = 3") ' an edit of the loan meanwhile
+        Dim refused = ": حدث خطأ أثناء تحديث حالة القسط: هذا القسط مسدد مسبقاً أو تغير. تم تحديث القائمة."
+        Assert.Equal(refused, PayFromPage(today, 3, "700"))
+        Assert.Equal({$"{Unpaid}|0|0|500"}, Sql("SELECT Status, PaidAmount, (SELECT COUNT(*) FROM PaymentHistory), (SELECT ReceivedAmount FROM Loans) FROM Installments WHERE InstallmentID = 3"))
+        Assert.Contains("<tr data-id='3' data-remaining='800", PageOf(today))
+
+        Assert.StartsWith("نجاح: ", PayFromPage(today, 3, "800"))
+        ' The same row posted again, as from a page shown before the payment.
+        Assert.Equal(refused, PayFromPage(today, 3, "800"))
+        Assert.Equal({"1|1300"}, Sql("SELECT (SELECT COUNT(*) FROM PaymentHistory), ReceivedAmount FROM Loans"))
     End Sub
 End Class
