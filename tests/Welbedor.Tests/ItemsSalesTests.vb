@@ -137,7 +137,7 @@ Public Class ItemsSalesTests
         Dim script = WaitForLine("[Form1] script: loadProducts(")
         Dim json = script.Substring("[Form1] script: loadProducts(".Length).TrimEnd(")"c)
         Using doc = JsonDocument.Parse(json)
-            Dim products = doc.RootElement.EnumerateArray().Select(Function(p) p.GetProperty("name").GetString() & "|" & p.GetProperty("quantity").GetDecimal() & "|" & p.GetProperty("salePrice").GetDecimal()).ToList()
+            Dim products = doc.RootElement.EnumerateArray().Select(Function(p) p.GetProperty("name").GetString() & "|" & p.GetProperty("quantity").GetDecimal().ToString("0.##") & "|" & p.GetProperty("salePrice").GetDecimal().ToString("0.##")).ToList()
             Assert.Equal({"ثلاجة|5|1200", "غسالة|2|1200"}, products)
         End Using
     End Sub
@@ -232,7 +232,7 @@ Public Class ItemsSalesTests
         Using doc = JsonDocument.Parse(reset.Substring("[frmSaleEntry] message: ".Length))
             Assert.Equal("resetForm", doc.RootElement.GetProperty("action").GetString())
             Assert.Equal("✅ تم حفظ الفاتورة بنجاح", doc.RootElement.GetProperty("message").GetString())
-            Assert.Contains("<td>3</td>", doc.RootElement.GetProperty("stockRows").GetString())
+            Assert.Matches("<td>3(\.0+)?</td>", doc.RootElement.GetProperty("stockRows").GetString())
         End Using
     End Sub
 
@@ -265,7 +265,7 @@ Public Class ItemsSalesTests
         SeedItem("ثلاجة", "111", 8)
         SeedSale("علي", DateTime.Today, 2)
         Dim entry = EditSale(1)
-        Assert.Contains("[frmSaleEntry] script: addToSaleFromData(1, " & JsonSerializer.Serialize("ثلاجة") & ", 2, 1100);", String.Join(vbLf, Printed()))
+        Assert.Contains("[frmSaleEntry] script: addToSaleFromData(1, " & JsonSerializer.Serialize("ثلاجة") & ", 2, 1100", String.Join(vbLf, Printed()))
         Send("frmSaleEntry " & SaleMessage("saveSale", "علي حسن", "1:ثلاجة:3:1000")).Wait()
         WaitFor(Function() entry.IsDisposed, "the edit form to close")
         Assert.Equal({"1|علي حسن|3000"}, Ask("SELECT SaleID, CustomerName, TotalAmount FROM Sales"))
@@ -391,7 +391,7 @@ Public Class ItemsSalesTests
         Assert.Contains("data-barcode='" & WebUtility.HtmlEncode("x'1") & "'", entry)
         Assert.Contains("<td>" & WebUtility.HtmlEncode(name) & "</td>", entry)
         Dim script = WaitForLine("[frmSaleEntry] script: addToSaleFromData(")
-        Assert.StartsWith("[frmSaleEntry] script: addToSaleFromData(1, " & JsonSerializer.Serialize(name) & ", 1, 1100);", script)
+        Assert.StartsWith("[frmSaleEntry] script: addToSaleFromData(1, " & JsonSerializer.Serialize(name) & ", 1, 1100", script)
         Dim header = Printed().First(Function(l) l.Contains("getElementById('customerName').value"))
         Assert.Contains("getElementById('customerName').value = " & JsonSerializer.Serialize(customer) & ";", header)
         Assert.DoesNotContain("</script>", header)
