@@ -98,8 +98,8 @@ Public Class frmPrintLoanReport
     Private Function NormalizePhoneNumber(phone As String) As String
         ' Only two forms are accepted: "07" plus 9 digits (11 in total), or "9647" plus 9 digits
         ' (13 in total), which is turned into the 0 form. Example: "+964-770-123-4567" becomes
-        ' "9647701234567", then "07701234567". Spaces are not removed, so a number containing
-        ' spaces returns Nothing.
+        ' "9647701234567", then "07701234567". LatinDigits drops spaces and reads Arabic-Indic
+        ' digits, so "0770 123 4567" gives "07701234567" too.
         Dim result = frmWhatsappView.LatinDigits(phone).Replace("-", "").Replace("+", "")
         If result.StartsWith("07") AndAlso result.Length = 11 Then
             Return result
