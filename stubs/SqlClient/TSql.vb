@@ -88,7 +88,7 @@ Namespace Global.System.Data.SqlClient
             If Not forTSql Then Return c
             c.CreateFunction(Of Object, Object)("YEAR", Function(x) DatePart(x, Function(d) d.Year), True)
             c.CreateFunction(Of Object, Object)("MONTH", Function(x) DatePart(x, Function(d) d.Month), True)
-            c.CreateFunction(Of Object, Object, Object)("RIGHT", Function(s, n) If(IsNull(s) OrElse IsNull(n), DBNull.Value, CObj(Tail(s.ToString(), Convert.ToInt32(n)))), True)
+            c.CreateFunction(Of Object, Object, Object)("TSQL_RIGHT", Function(s, n) If(IsNull(s) OrElse IsNull(n), DBNull.Value, CObj(Tail(s.ToString(), Convert.ToInt32(n)))), True)
             c.CreateFunction(Of Object, Object, Object, Object)("DATEDIFF", AddressOf DateDifference, True)
             c.CreateFunction(Of Object, Object, Object)("TSQL_CONVERT", AddressOf Styled, True)
             c.CreateFunction(Of Object, Object)("XMLTEXT", Function(x) If(IsNull(x), x, x.ToString().Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")), True)
@@ -102,14 +102,14 @@ Namespace Global.System.Data.SqlClient
                                                          End Function)
             Using cmd = c.CreateCommand()
                 cmd.CommandText = "PRAGMA foreign_keys = ON;
-                    CREATE TEMP VIEW sys_databases AS SELECT value AS name, DB_ID(value) AS database_id FROM json_each(DB_LIST());
+                    CREATE TEMP VIEW sys_databases AS SELECT value COLLATE NOCASE AS name, DB_ID(value) AS database_id FROM json_each(DB_LIST());
                     CREATE TEMP VIEW sys_columns AS SELECT m.rowid AS object_id, p.name COLLATE NOCASE AS name, TYPE_ID(p.type) AS user_type_id,
                         TYPE_ID(p.type) AS system_type_id, CASE WHEN p.""notnull"" OR p.pk THEN 0 ELSE 1 END AS is_nullable
                         FROM main.sqlite_schema m JOIN pragma_table_xinfo(m.name) p WHERE m.type = 'table';
                     CREATE TEMP VIEW sys_foreign_keys AS SELECT j.value COLLATE NOCASE AS name, m.rowid AS parent_object_id
                         FROM main.sqlite_schema m JOIN json_each(FK_NAMES(m.sql)) j WHERE m.type = 'table';
                     CREATE TEMP VIEW INFORMATION_SCHEMA_COLUMNS AS SELECT 'dbo' AS TABLE_SCHEMA, m.name COLLATE NOCASE AS TABLE_NAME,
-                        p.name COLLATE NOCASE AS COLUMN_NAME, lower(p.type) AS DATA_TYPE, CASE WHEN p.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE
+                        p.name COLLATE NOCASE AS COLUMN_NAME, TYPE_NAME(TYPE_ID(p.type)) AS DATA_TYPE, CASE WHEN p.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE
                         FROM main.sqlite_schema m JOIN pragma_table_xinfo(m.name) p WHERE m.type = 'table';
                     CREATE TEMP VIEW sys_dm_exec_sessions AS SELECT NULL AS session_id, NULL AS database_id WHERE 0;"
                 cmd.ExecuteNonQuery()
@@ -138,14 +138,12 @@ Namespace Global.System.Data.SqlClient
             Return s.Substring(Math.Max(0, s.Length - Math.Max(0, n)))
         End Function
 
+        ''' <summary>DATEDIFF(DAY, a, b): the midnights crossed from a to b.</summary>
         Private Shared Function DateDifference(unit As Object, first As Object, second As Object) As Object
             Dim a = AsDate(first), b = AsDate(second)
             If Not a.HasValue OrElse Not b.HasValue Then Return DBNull.Value
-            Select Case unit.ToString().ToLowerInvariant()
-                Case "year", "yy", "yyyy" : Return b.Value.Year - a.Value.Year
-                Case "month", "mm", "m" : Return (b.Value.Year - a.Value.Year) * 12 + b.Value.Month - a.Value.Month
-                Case Else : Return CLng((b.Value.Date - a.Value.Date).TotalDays)
-            End Select
+            If Not {"day", "dd", "d"}.Contains(unit.ToString().ToLowerInvariant()) Then Throw New ArgumentException("DATEDIFF counts days only here.")
+            Return CLng((b.Value.Date - a.Value.Date).TotalDays)
         End Function
 
         ''' <summary>CONVERT(varchar, x, style): style 1 of money is 1,234.50; 111 of a date is yyyy/mm/dd.</summary>
@@ -155,7 +153,6 @@ Namespace Global.System.Data.SqlClient
             If TypeOf value Is Long OrElse TypeOf value Is Double Then Return Convert.ToDecimal(value).ToString(If(n = 1, "#,0.00", "0.00"), Invariant)
             Dim d = AsDate(value)
             If d.HasValue AndAlso n = 111 Then Return d.Value.ToString("yyyy/MM/dd", Invariant)
-            If d.HasValue AndAlso n = 1 Then Return d.Value.ToString("MM/dd/yy", Invariant)
             Return value.ToString()
         End Function
 
@@ -213,6 +210,8 @@ Namespace Global.System.Data.SqlClient
                 Case Else
                     If TypeOf raw Is Long Then Return FromSqlite(raw, "INT")
                     If TypeOf raw Is Double Then Return Convert.ToDecimal(raw)
+                    ' A computed date (MIN of a DATE column, date(...)) comes back as text.
+                    If TypeOf raw Is String AndAlso Regex.IsMatch(raw.ToString(), "^\d{4}-\d\d-\d\d( \d\d:\d\d:\d\d)?$") Then Return FromSqlite(raw, "DATE")
                     Return raw
             End Select
         End Function
@@ -251,7 +250,7 @@ Namespace Global.System.Data.SqlClient
                 Case 2067, 1555 : number = 2627     ' UNIQUE, PRIMARY KEY
                 Case 787 : number = 547             ' FOREIGN KEY
                 Case 1299 : number = 515            ' NOT NULL
-                Case 275 : number = If(ex.Message.Contains("length("), 2628, 547)   ' CHECK; the length checks stand for NVARCHAR(n)
+                Case 275 : number = If(ex.Message.Contains("length"), 2628, 547)   ' CHECK; the length checks stand for NVARCHAR(n)
                 Case Else
                     If ex.Message.Contains("no such table") Then
                         number = 208
@@ -282,11 +281,13 @@ Namespace Global.System.Data.SqlClient
                         For i = 0 To reader.FieldCount - 1
                             result.Names.Add(reader.GetName(i))
                         Next
+                        Dim declared(reader.FieldCount - 1) As String
                         While reader.Read()
+                            If result.Rows.Count = 0 Then declared = DeclaredTypes(reader)
                             Dim values(reader.FieldCount - 1) As Object
                             For i = 0 To values.Length - 1
                                 values(i) = reader.GetValue(i)
-                                If Not IsNull(values(i)) Then values(i) = FromSqlite(values(i), reader.GetDataTypeName(i))
+                                If Not IsNull(values(i)) Then values(i) = FromSqlite(values(i), If(declared(i), reader.GetDataTypeName(i)))
                             Next
                             result.Rows.Add(values)
                         End While
@@ -296,6 +297,24 @@ Namespace Global.System.Data.SqlClient
                     Throw Failure(ex)
                 End Try
             End Using
+        End Function
+
+        ''' <summary>The declared DECIMAL(p,s) of result columns taken from a table (the reader gives the name alone).</summary>
+        Private Function DeclaredTypes(reader As SqliteDataReader) As String()
+            Dim declared(reader.FieldCount - 1) As String
+            Dim schema As DataTable = Nothing
+            For i = 0 To declared.Length - 1
+                If Not {"DECIMAL", "NUMERIC"}.Contains(reader.GetDataTypeName(i).ToUpperInvariant()) Then Continue For
+                If schema Is Nothing Then schema = reader.GetSchemaTable()
+                Using cmd = conn.Inner.CreateCommand()
+                    cmd.Transaction = conn.Tran?.Inner
+                    cmd.CommandText = "SELECT type FROM pragma_table_info($t) WHERE name = $c"
+                    cmd.Parameters.AddWithValue("$t", schema.Rows(i)("BaseTableName"))
+                    cmd.Parameters.AddWithValue("$c", schema.Rows(i)("BaseColumnName"))
+                    declared(i) = TryCast(cmd.ExecuteScalar(), String)
+                End Using
+            Next
+            Return declared
         End Function
 
         Private Function Scalar(t As List(Of Tok)) As Object
@@ -352,8 +371,16 @@ Namespace Global.System.Data.SqlClient
             Return toks
         End Function
 
+        ''' <summary>The tokens as text; a word keeps its "(" so that a declared type stays whole.</summary>
         Private Shared Function Join(t As IEnumerable(Of Tok)) As String
-            Return String.Join(" ", t.Select(Function(x) x.Text))
+            Dim out As New Text.StringBuilder
+            Dim before As Tok = Nothing
+            For Each x In t
+                If before IsNot Nothing AndAlso Not (x.Text = "(" AndAlso before.Kind = "W"c) Then out.Append(" "c)
+                out.Append(x.Text)
+                before = x
+            Next
+            Return out.ToString()
         End Function
 
         ''' <summary>Tokens from pieces: text is lexed, tokens and token lists are taken as they are.</summary>
@@ -496,6 +523,9 @@ Namespace Global.System.Data.SqlClient
 
         Friend Sub Run(sql As String)
             Dim toks = Lex(sql)
+            For k = toks.Count - 2 To 0 Step -1
+                If toks(k).Eq("dbo") AndAlso toks(k + 1).Text = "." Then toks.RemoveRange(k, 2)   ' the one schema
+            Next
             Dim i = 0
             Dim statements = ParseList(toks, i, False)
             Try
@@ -622,14 +652,11 @@ Namespace Global.System.Data.SqlClient
             While i < t.Count
                 Dim k = t(i)
                 Dim isCall = At(t, i + 1) = "("
-                If k.Eq("dbo") AndAlso At(t, i + 1) = "." Then
-                    t.RemoveRange(i, 2)
-                    Continue While
-                ElseIf k.Eq("sys", "INFORMATION_SCHEMA") AndAlso At(t, i + 1) = "." Then
+                If k.Eq("sys", "INFORMATION_SCHEMA") AndAlso At(t, i + 1) = "." Then
                     ' The catalog views are temporary views named sys_columns and so on.
                     t(i) = New Tok("W"c, k.Text & "_" & t(i + 2).Text)
                     t.RemoveRange(i + 1, 2)
-                ElseIf k.Eq("WITH") AndAlso isCall AndAlso t(i + 2).Eq("UPDLOCK", "HOLDLOCK", "NOLOCK", "ROWLOCK", "TABLOCK", "XLOCK", "READPAST") Then
+                ElseIf k.Eq("WITH") AndAlso isCall AndAlso t(i + 2).Eq("UPDLOCK", "HOLDLOCK", "NOLOCK", "ROWLOCK") Then
                     t.RemoveRange(i, Close(t, i + 1) - i + 1)   ' lock hints: SQLite locks the whole file
                     Continue While
                 ElseIf k.Kind = "V"c AndAlso k.Text.Equals("@@ROWCOUNT", StringComparison.OrdinalIgnoreCase) Then
@@ -651,9 +678,10 @@ Namespace Global.System.Data.SqlClient
                     Dim replacement As List(Of Tok) = Nothing
                     Select Case k.Text.ToUpperInvariant()
                         Case "ISNULL" : t(i) = New Tok("W"c, "IFNULL")
+                        Case "RIGHT" : t(i) = New Tok("W"c, "TSQL_RIGHT")   ' RIGHT is a join word in SQLite
                         Case "SCOPE_IDENTITY" : t(i) = New Tok("W"c, "last_insert_rowid")
                         Case "GETDATE" : replacement = Cat("datetime('now', 'localtime')")
-                        Case "DATEDIFF", "DATEADD", "DATEPART" : t(i + 2) = New Tok("S"c, Quote(t(i + 2).Text))
+                        Case "DATEDIFF" : t(i + 2) = New Tok("S"c, Quote(t(i + 2).Text))   ' the date part as text
                         Case "CAST"
                             Dim a = args.Last().FindLastIndex(Function(x) x.Eq("AS"))
                             If a >= 0 AndAlso args.Last()(a + 1).Eq("DATE", "DATETIME") Then replacement = Cat(args.Last()(a + 1).Text.ToLowerInvariant(), "(", args.Last().Take(a), ")")
@@ -718,7 +746,7 @@ Namespace Global.System.Data.SqlClient
                     Dim a = args.Last().FindLastIndex(Function(x) x.Eq("AS"))
                     Return a >= 0 AndAlso Regex.IsMatch(args.Last()(a + 1).Text, "CHAR|TEXT", RegexOptions.IgnoreCase)
                 Case "IFNULL", "COALESCE" : Return args.Any(Function(a) Textual(a, 0))
-                Case "TSQL_CONVERT", "RIGHT", "LEFT", "LTRIM", "RTRIM", "SUBSTRING", "REPLACE", "UPPER", "LOWER" : Return True
+                Case "TSQL_CONVERT", "TSQL_RIGHT", "LEFT", "LTRIM", "RTRIM", "SUBSTRING", "REPLACE", "UPPER", "LOWER" : Return True
             End Select
             Return False
         End Function
@@ -756,7 +784,7 @@ Namespace Global.System.Data.SqlClient
         Private Sub Update(t As List(Of Tok))
             Dim setAt = Find(t, 0, "SET"), outAt = Find(t, setAt, "OUTPUT"), fromAt = Find(t, setAt, "FROM"), whereAt = Find(t, setAt, "WHERE")
             Dim clauseEnd = Function(start As Integer) {outAt, fromAt, whereAt, t.Count}.Where(Function(x) x > start).Min()
-            Dim table = t(1), aliasTok As Tok = Nothing
+            Dim table = t(1), targetAlias As Tok = Nothing
             Dim from As List(Of Tok) = If(fromAt < 0, Nothing, t.GetRange(fromAt + 1, clauseEnd(fromAt) - fromAt - 1))
             Dim where = If(whereAt < 0, Nothing, t.GetRange(whereAt + 1, clauseEnd(whereAt) - whereAt - 1))
             If from IsNot Nothing Then
@@ -764,7 +792,7 @@ Namespace Global.System.Data.SqlClient
                 Dim named = If(k < from.Count AndAlso from(k).Kind = "W"c AndAlso Not from(k).Eq("JOIN", "INNER", "LEFT", "ON", "CROSS"), from(k), from(0))
                 If named.Bare.Equals(table.Bare, StringComparison.OrdinalIgnoreCase) OrElse from(0).Bare.Equals(table.Bare, StringComparison.OrdinalIgnoreCase) Then
                     table = from(0)
-                    aliasTok = named
+                    targetAlias = named
                     k = If(named Is from(0), 1, k + 1)
                     If from(k).Eq("INNER") Then k += 1
                     Dim onAt = Find(from, k, "ON")
@@ -781,7 +809,7 @@ Namespace Global.System.Data.SqlClient
                                                                                Dim eq = Find(a, 0, "=")
                                                                                Return Cat(a(eq - 1), "=", AsColumn(a.Skip(eq + 1).ToList(), table.Bare, a(eq - 1).Bare))
                                                                            End Function), ",")
-            Dim target = Cat(table, If(aliasTok Is Nothing OrElse aliasTok Is table, Nothing, Cat("AS", aliasTok)))
+            Dim target = Cat(table, If(targetAlias Is Nothing OrElse targetAlias Is table, Nothing, Cat("AS", targetAlias)))
             Dim whereClause = If(where Is Nothing, Nothing, Cat("WHERE", where))
             If outAt < 0 Then
                 Counted(Sqlite(Translate(Cat("UPDATE", target, "SET", sets, If(from Is Nothing, Nothing, Cat("FROM", from)), whereClause))))
@@ -811,7 +839,8 @@ Namespace Global.System.Data.SqlClient
         Private Shared Function ColumnDef(d As List(Of Tok)) As List(Of Tok)
             If d(1).Eq("AS") Then Return Cat(d(0), "GENERATED ALWAYS AS", d.GetRange(2, Close(d, 2) - 1), "STORED")
             Dim typeEnd = If(At(d, 2) = "(", Close(d, 2), 1)
-            Dim out = d.GetRange(0, If(At(d, 3).ToUpperInvariant() = "MAX", 2, typeEnd + 1))   ' SQLite's types take numbers only
+            ' One word, as SQLite keeps "DECIMAL(18,2)" whole as the declared type; (MAX) is left out.
+            Dim out = Cat(d(0), New Tok("W"c, String.Concat(d.GetRange(1, If(At(d, 3).ToUpperInvariant() = "MAX", 1, typeEnd)).Select(Function(x) x.Text))))
             Dim rest = d.Skip(typeEnd + 1).ToList()
             Dim identity = rest.FindIndex(Function(x) x.Eq("IDENTITY"))
             If identity >= 0 Then
@@ -850,7 +879,7 @@ Namespace Global.System.Data.SqlClient
             Dim d = Lex(sql.Rows(0)(0).ToString())
             Dim open = d.FindIndex(Function(x) x.Text = "(")
             Dim parts = Split(d, open + 1, Close(d, open))
-            Dim name = t(5).Bare
+            Dim name = If(t.Count > 5, t(5).Bare, "")
             Dim constraintAt = parts.FindIndex(Function(p) p(0).Eq("CONSTRAINT") AndAlso p(1).Bare.Equals(name, StringComparison.OrdinalIgnoreCase))
             If t(3).Eq("ADD") Then
                 If constraintAt >= 0 Then Throw New SqlException($"There is already an object named '{name}' in the database.", 2714)
