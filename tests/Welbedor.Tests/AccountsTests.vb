@@ -144,7 +144,7 @@ Public Class AccountsTests
 
         Assert.Contains("<div class='company-name'>متجر النور</div>", page)
         Assert.Contains("تقرير الأقساط - رقم الفاتورة 1", page)
-        Assert.Matches("<td>[^<]+</td>\s*<td>2</td>\s*<td>600</td>\s*<td>1,200</td>", page)
+        Assert.Matches("<td>[^<]+</td>\s*<td>2\.00</td>\s*<td>600</td>\s*<td>1,200</td>", page)
         Assert.Equal(1, Regex.Matches(page, "<td class='paid'>مدفوع</td>").Count)
         Assert.Equal(2, Regex.Matches(page, "<td class='unpaid'>غير مدفوع</td>").Count)
         Assert.Contains($"<td>{Date.Today.AddMonths(1):yyyy/MM/dd}</td>", page)
