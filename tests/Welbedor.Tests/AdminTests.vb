@@ -1,0 +1,158 @@
+Imports System.Net
+Imports System.Reflection
+Imports System.Text.Json
+Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
+
+''' <summary>J33–J37: reports, store settings, users, backups and WhatsApp reminders, each opened from the dashboard's sidebar.</summary>
+Public Class AdminTests
+    Inherits ProgramTest
+
+    ''' <summary>From the login page through the free trial to the dashboard.</summary>
+    Private Sub ToDashboard()
+        StartProgram()
+        WaitForLine("[frmLogin] page: ")
+        Send("""{\""action\"":\""trial\""}""")
+        OpenForm(Of frmDashboard)()
+        WaitForLine("[frmDashboard] page: ")
+    End Sub
+
+    ''' <summary>The dashboard's sidebar item opens its form; waits for the form's first page.</summary>
+    Private Function Sidebar(Of T As Form)(id As String) As T
+        Dim before = Pages(GetType(T).Name)
+        Send("frmDashboard """ & id & """")
+        Dim f = OpenForm(Of T)()
+        WaitForPages(f.Name, before + 1)
+        Return f
+    End Function
+
+    ''' <summary>How many pages the form has shown so far.</summary>
+    Private Function Pages(formName As String) As Integer
+        Return Printed().Count(Function(l) l.StartsWith("[" & formName & "] page: "))
+    End Function
+
+    Private Sub WaitForPages(formName As String, count As Integer)
+        WaitFor(Function() Pages(formName) >= count, count & " pages of " & formName)
+    End Sub
+
+    ''' <summary>The HTML of the form's last page, entities decoded.</summary>
+    Private Function Page(formName As String) As String
+        Dim line = WaitForLine("[" & formName & "] page: ")
+        Return WebUtility.HtmlDecode(File.ReadAllText(line.Substring(line.LastIndexOf(" "c) + 1)))
+    End Function
+
+    ''' <summary>The table rows from the page element with this id up to the next report section, cells joined by "|", tags dropped.</summary>
+    Private Function Rows(html As String, id As String) As List(Of String)
+        Dim start = html.IndexOf("id='" & id & "'")
+        Dim finish = html.IndexOf("class='section-content'", start + id.Length + 30)
+        Dim part = html.Substring(start, If(finish < 0, html.Length, finish) - start)
+        Return Regex.Matches(part, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline).Cast(Of Match)().
+            Select(Function(m) String.Join("|", Regex.Matches(m.Groups(1).Value, "<t[hd][^>]*>(.*?)</t[hd]>", RegexOptions.Singleline).Cast(Of Match)().
+                Select(Function(c) Regex.Replace(c.Groups(1).Value, "<[^>]+>", "").Trim()))).ToList()
+    End Function
+
+    ''' <summary>Scripts the form ran on its page.</summary>
+    Private Function Scripts(formName As String) As List(Of String)
+        Return Printed().Where(Function(l) l.StartsWith("[" & formName & "] script: ")).ToList()
+    End Function
+
+    ''' <summary>Runs SQL on the program's database and returns the rows, columns joined by "|".</summary>
+    Private Function Sql(text As String) As List(Of String)
+        Dim result As New List(Of String)
+        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False"), cmd As New SqliteCommand(text, db)
+            db.Open()
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    result.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i)))))
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The rows saveLoan and saveSale write: a fridge sold on installments in January 2020 (cost
+    ''' 900, price 1200, one installment paid, one late) and two fans sold for cash in February
+    ''' 2020 (cost 100, price 150) with 20 off the invoice total.
+    ''' </summary>
+    Private Sub SeedSales()
+        Sql("INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('ثلاجة', 9, 900, 1200), ('مروحة', 8, 100, 150);
+             INSERT INTO Customers (Name, Phone, NationalID, Address) VALUES ('أحمد', '07701234567', '1', 'بغداد');
+             INSERT INTO Guarantors (Name, Phone, NationalID, Address) VALUES ('علي', '07707654321', '2', 'بغداد');
+             INSERT INTO Loans (CustomerID, GuarantorID, PurchaseDate, DueDate, EndDate, DistributionType, MonthsCount, TotalAmount, ReceivedAmount, RemainingAmount)
+                 VALUES (1, 1, '2020-01-15', '2020-02-15', '2020-03-15', 'شهري', 2, 1200, 600, 600);
+             INSERT INTO LoanItems (LoanID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (1, 1, 'ثلاجة', 1, 1200, 900);
+             INSERT INTO Installments (LoanID, Amount, PayDate, DueDate, Status, PaidAmount) VALUES
+                 (1, 600, '2020-02-15', '2020-02-15', 'مدفوع', 600), (1, 600, NULL, '2020-03-15', 'غير مدفوع', 0);
+             INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('سعد', '07700000000', '2020-02-10', 280);
+             INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (1, 2, 'مروحة', 2, 150, 100);")
+    End Sub
+
+    <Fact>
+    Public Sub J33_Reports_compute_the_sections_reload_and_carry_the_customer_table_for_Excel()
+        ToDashboard()
+        SeedSales()
+        Sidebar(Of frmReports)("reports")
+        Dim html = Page("frmReports")
+        Assert.DoesNotContain("{{", html)
+        Assert.Equal({"2020/01|1|1,200 د.ع|0 د.ع|1,200 د.ع", "2020/02|1|0 د.ع|280 د.ع|280 د.ع"}, Rows(html, "sales").Skip(1))
+        Assert.Equal({"2020/02|1|0|0", "2020/03|0|1|0"}, Rows(html, "installments").Skip(1))
+        Assert.Equal({"2020/01|300 د.ع|--", "2020/02|80 د.ع|-73.33%"}, Rows(html, "profits").Skip(1))
+        Assert.Equal({"2020/01|1|1|300 د.ع", "2020/02|0|0|80 د.ع"}, Rows(html, "monthlyPerformance").Skip(1))
+        Assert.Equal({"أحمد|07701234567|2|1|1|❌"}, Rows(html, "topCommitted").Skip(1))
+        Assert.Equal({"2020/02|1|280 د.ع|80 د.ع"}, Rows(html, "cashSales").Skip(1))
+        Assert.Contains("📦 إجمالي المشتريات: 1,100 د.ع | 💰 إجمالي المبيعات: 1,480 د.ع | 📈 الربح الكلي: 380 د.ع", html)
+        Assert.Equal(3, Rows(html, "combinedSales").Count - 1)
+        Assert.Single(Rows(html, "lossReport"))
+        Assert.Equal({"1,200 د.ع|600 د.ع|1"}, Rows(html, "loanSummary").Skip(1))
+        Assert.Single(Rows(html, "todayLoanSales"))
+        Assert.Single(Rows(html, "todayCashSales"))
+        ' Nothing was sold this year.
+        Assert.Equal({"إجمالي المبيعات|0 د.ع", "إجمالي الأقساط المدفوعة|0 د.ع", "إجمالي الأقساط غير المدفوعة|0 د.ع", "إجمالي الأرباح|0 د.ع", "نسبة النمو في الأرباح|--"}, Rows(html, "fiscal").Skip(1))
+        ' Export to Excel is the page's own script: it downloads #detailedCustomerTable as it is.
+        Assert.Equal({"أحمد|07701234567|1|2|1|1|600 د.ع"}, Rows(html, "detailedCustomers").Skip(1))
+        Assert.Contains("<table id='detailedCustomerTable'>", html)
+        Assert.Contains("document.getElementById('detailedCustomerTable').outerHTML", html)
+        Assert.Contains("onclick='exportToExcel()'", html)
+
+        ' A fan sold for cash today, then the page's reload button.
+        Dim today = DateTime.Today.ToString("yyyy-MM-dd")
+        Sql("INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('كريم', '07711111111', '" & today & "', 150);
+             INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (2, 2, 'مروحة', 1, 150, 100);")
+        Send("frmReports ""loadCustomerReport""")
+        WaitForPages("frmReports", 2)
+        html = Page("frmReports")
+        Assert.Equal({"كريم|مروحة|100 د.ع|150 د.ع|50 د.ع"}, Rows(html, "todayCashSales").Skip(1))
+        Assert.Equal({"إجمالي المبيعات|150 د.ع", "إجمالي الأقساط المدفوعة|0 د.ع", "إجمالي الأقساط غير المدفوعة|0 د.ع", "إجمالي الأرباح|50 د.ع", "نسبة النمو في الأرباح|--"}, Rows(html, "fiscal").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub Reports_growth_runs_against_the_previous_listed_month_and_invoice_differences_count_as_profit()
+        ToDashboard()
+        ' January 2020: a fridge sold at 1000 below its cost of 1500. March 2020 (no February): an
+        ' installment sale of a fan costing 100 at 400, with the invoice total raised by 200 and
+        ' a manual line of 50 that no stock item stands behind.
+        Sql("INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('ثلاجة', 9, 1500, 1200), ('مروحة', 8, 100, 150);
+             INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('سعد', '07700000000', '2020-01-10', 500);
+             INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (1, 1, 'ثلاجة', 1, 500, 1500);
+             INSERT INTO Customers (Name, Phone) VALUES ('أحمد', '07701234567');
+             INSERT INTO Loans (CustomerID, PurchaseDate, TotalAmount, ReceivedAmount, RemainingAmount) VALUES (1, '2020-03-05', 650, 0, 650);
+             INSERT INTO LoanItems (LoanID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (1, 2, 'مروحة', 1, 400, 100), (1, NULL, 'تركيب', 1, 50, NULL);")
+        Sidebar(Of frmReports)("reports")
+        Dim html = Page("frmReports")
+        ' From a loss of 1000 to a profit of 500: (500 + 1000) / 1000 = 150 %.
+        Assert.Equal({"2020/01|-1,000 د.ع|--", "2020/03|500 د.ع|150%"}, Rows(html, "profits").Skip(1))
+        Assert.Contains("<td style='color:green; font-weight:bold'>150%</td>", html)
+        Assert.Equal({"نقدي|2020/01/10|ثلاجة|1|1,500 د.ع|500 د.ع|1,000 د.ع"}, Rows(html, "lossReport").Skip(1))
+        Assert.Contains("🔻 إجمالي الخسائر: 1,000 د.ع", html)
+        ' The difference of the loan's total over its lines (650 - 450) is a row of its own, all profit;
+        ' the manual line counts in the sales alone.
+        Dim combined = Rows(html, "combinedSales")
+        Assert.Contains("أقساط|2020/03/05|فرق إجمالي الفاتورة|--|--|--|200 د.ع|200 د.ع", combined)
+        Assert.Contains("أقساط|2020/03/05|مروحة|1|100 د.ع|400 د.ع|400 د.ع|300 د.ع", combined)
+        Assert.Contains("أقساط|2020/03/05|تركيب|1|--|50 د.ع|50 د.ع|--", combined)
+        Assert.Equal(5, combined.Count)
+        Assert.Contains("📦 إجمالي المشتريات: 1,600 د.ع | 💰 إجمالي المبيعات: 1,150 د.ع | 📈 الربح الكلي: -500 د.ع", html)
+        Assert.Contains("المواد اليدوية تدخل في المبيعات وحدها", html)
+    End Sub
+End Class
