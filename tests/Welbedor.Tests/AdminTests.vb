@@ -155,4 +155,46 @@ Public Class AdminTests
         Assert.Contains("📦 إجمالي المشتريات: 1,600 د.ع | 💰 إجمالي المبيعات: 1,150 د.ع | 📈 الربح الكلي: -500 د.ع", html)
         Assert.Contains("المواد اليدوية تدخل في المبيعات وحدها", html)
     End Sub
+
+    ''' <summary>The message the settings page's save button posts.</summary>
+    Private Shared Function SettingsSave(storeName As String, telegramId As String, logo As String) As String
+        Return JsonSerializer.Serialize(New With {.action = "save", .StoreName = storeName, .Address = "بغداد", .Phone1 = "07701234567", .Phone2 = "",
+                                                  .FacebookPage = "", .TelegramID = telegramId, .Notes = "ملاحظة", .LogoPath = logo})
+    End Function
+
+    <Fact>
+    Public Sub J34_Settings_add_the_Telegram_column_load_and_save_with_and_without_a_logo()
+        ToDashboard()
+        Assert.DoesNotContain("TelegramID", Sql("SELECT name FROM pragma_table_info('StoreSettings')"))
+        Sidebar(Of frmSettings)("settings")
+        Assert.Contains("TelegramID", Sql("SELECT name FROM pragma_table_info('StoreSettings')"))
+        Assert.Contains("const data = {};", Page("frmSettings"))
+
+        Send("frmSettings " & SettingsSave("متجر النور", "123456", "data:image/png;base64,AAEC"))
+        Assert.Equal(": تم حفظ الإعدادات بنجاح.", AnswerMessageBox())
+        Assert.Equal({"متجر النور|123456|000102"}, Sql("SELECT StoreName, TelegramID, hex(LogoPath) FROM StoreSettings"))
+
+        ' Opened again, the page is filled from the row, the logo as a data URL.
+        Sidebar(Of frmSettings)("settings")
+        Dim data = JsonDocument.Parse(Regex.Match(Page("frmSettings"), "const data = (\{.*?\});").Groups(1).Value).RootElement
+        Assert.Equal("متجر النور", data.GetProperty("StoreName").GetString())
+        Assert.Equal("123456", data.GetProperty("TelegramID").GetString())
+        Assert.Equal("data:image/png;base64,AAEC", data.GetProperty("LogoPath").GetString())
+
+        ' Saved with the placeholder picture the row is replaced and keeps no logo.
+        Send("frmSettings " & SettingsSave("متجر الأمل", "", "https://via.placeholder.com/300x300?text=logo"))
+        Assert.Equal(": تم حفظ الإعدادات بنجاح.", AnswerMessageBox())
+        Assert.Equal({"متجر الأمل||"}, Sql("SELECT StoreName, TelegramID, LogoPath FROM StoreSettings"))
+    End Sub
+
+    <Fact>
+    Public Sub Settings_a_failed_save_keeps_the_old_row()
+        ToDashboard()
+        Sidebar(Of frmSettings)("settings")
+        Send("frmSettings " & SettingsSave("متجر النور", "123456", "data:image/png;base64,AAEC"))
+        AnswerMessageBox()
+        Send("frmSettings " & SettingsSave("متجر الأمل", "", "data:image/png;base64,@@@"))
+        Assert.StartsWith("تنبيه: فشل حفظ الإعدادات ولم يتغير شيء: ", AnswerMessageBox())
+        Assert.Equal({"متجر النور|123456|000102"}, Sql("SELECT StoreName, TelegramID, hex(LogoPath) FROM StoreSettings"))
+    End Sub
 End Class
