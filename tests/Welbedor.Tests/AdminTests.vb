@@ -197,4 +197,69 @@ Public Class AdminTests
         Assert.StartsWith("تنبيه: فشل حفظ الإعدادات ولم يتغير شيء: ", AnswerMessageBox())
         Assert.Equal({"متجر النور|123456|000102"}, Sql("SELECT StoreName, TelegramID, hex(LogoPath) FROM StoreSettings"))
     End Sub
+
+    ''' <summary>The names in the user list the form last put on its page.</summary>
+    Private Function UserList() As String()
+        Dim script = Scripts("frmUsers").Last(Function(l) l.Contains("getElementById('userList').innerHTML = "))
+        Dim markup = JsonSerializer.Deserialize(Of String)(script.Substring(script.IndexOf("= ") + 2).TrimEnd(";"c))
+        Return Regex.Matches(markup, "data-username=""([^""]*)""").Cast(Of Match)().Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).OrderBy(Function(n) n).ToArray()
+    End Function
+
+    ''' <summary>The user page posts this message; returns the first script the form answers with.</summary>
+    Private Function PostUser(action As String, username As String, Optional password As String = Nothing) As String
+        Dim before = Scripts("frmUsers").Count
+        Send("frmUsers " & If(password Is Nothing, JsonSerializer.Serialize(New With {action, username}), JsonSerializer.Serialize(New With {action, username, password})))
+        WaitFor(Function() Scripts("frmUsers").Count > before, action)
+        Return Scripts("frmUsers")(before)
+    End Function
+
+    Private Function Password(username As String) As String
+        Return Sql("SELECT Password FROM Users WHERE Username = '" & username & "'").Single()
+    End Function
+
+    <Fact>
+    Public Sub J35_Users_are_added_listed_edited_and_deleted_with_hashed_passwords()
+        ToDashboard()
+        Sidebar(Of frmUserRegister)("user-register")
+        Assert.Contains(JsonSerializer.Serialize("تم الحفظ بنجاح"), PostUser("save", " sara ", " pass1 "))
+        Assert.True(PasswordSecurity.IsHashed(Password("sara")))
+        Assert.True(PasswordSecurity.Verify("pass1", Password("sara")))
+        PostUser("save", "omar", "pass2")
+        Assert.Equal({"omar", "sara"}, UserList())
+        PostUser("loadUsers", "")
+        Assert.Equal({"omar", "sara"}, UserList())
+
+        Assert.Equal("[frmUsers] script: setEditMode(""sara"");", PostUser("editUser", "sara"))
+        ' A blank password keeps the stored hash; a new one is hashed.
+        Dim hash = Password("sara")
+        Assert.Equal("[frmUsers] script: resetForm();", PostUser("updateUser", "sara2", ""))
+        Assert.Equal(hash, Password("sara2"))
+        PostUser("editUser", "sara2")
+        PostUser("updateUser", "sara2", "pass3")
+        Assert.True(PasswordSecurity.Verify("pass3", Password("sara2")))
+        Assert.False(PasswordSecurity.Verify("pass1", Password("sara2")))
+        Assert.Equal({"omar", "sara2"}, UserList())
+
+        PostUser("deleteUser", "omar")
+        Assert.Equal({"sara2"}, UserList())
+        Assert.Equal({"sara2"}, Sql("SELECT Username FROM Users"))
+    End Sub
+
+    <Fact>
+    Public Sub Users_a_taken_name_is_refused_when_added_and_when_renamed()
+        ToDashboard()
+        Sidebar(Of frmUserRegister)("user-register")
+        PostUser("save", "sara", "pass1")
+        PostUser("save", "omar", "pass2")
+        Dim taken = JsonSerializer.Serialize("اسم المستخدم موجود مسبقاً")
+        Assert.Contains(taken, PostUser("save", "sara", "other"))
+        PostUser("editUser", "omar")
+        Assert.Contains(taken, PostUser("updateUser", "sara", "other"))
+        Assert.Equal({"omar", "sara"}, Sql("SELECT Username FROM Users ORDER BY Username"))
+        Assert.True(PasswordSecurity.Verify("pass1", Password("sara")))
+        Assert.True(PasswordSecurity.Verify("pass2", Password("omar")))
+        ' Still editing omar: saved under its own name it is no duplicate.
+        Assert.Equal("[frmUsers] script: resetForm();", PostUser("updateUser", "omar", "pass4"))
+        Assert.True(PasswordSecurity.Verify("pass4", Password("omar")))
+    End Sub
 End Class
