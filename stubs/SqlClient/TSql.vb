@@ -937,7 +937,9 @@ Namespace Global.System.Data.SqlClient
             Dim target = DiskPath(t, Find(t, 3, "DISK"))
             Dim source = DatabaseFile(name)
             If Not File.Exists(source) Then Throw New SqlException($"Database '{name}' does not exist.", 911)
-            If Not Directory.Exists(Path.GetDirectoryName(target)) Then
+            ' The folder ends at the last "/": Mono's GetDirectoryName would also cut at a backslash
+            ' that is part of a folder's name (Path.Combine("C:\backup", name) under Mono).
+            If Not Directory.Exists(target.Substring(0, target.LastIndexOf("/"c))) Then
                 Throw New SqlException($"Cannot open backup device '{target}'. Operating system error 3(The system cannot find the path specified.).", 3201)
             End If
             If File.Exists(target) Then
