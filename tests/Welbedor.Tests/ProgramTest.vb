@@ -9,6 +9,7 @@ Imports Microsoft.Web.WebView2.Core
 ''' thread of its own whose message loop is the program's.
 ''' </summary>
 Public MustInherit Class ProgramTest
+    Implements IDisposable
     ''' <summary>This test's folder: share/ is LocalApplicationData, config/ ApplicationData, registry/ the registry.</summary>
     Protected ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "welbedor-test-" & Guid.NewGuid().ToString("N"))
     Private marshal As Control
@@ -23,6 +24,21 @@ Public MustInherit Class ProgramTest
             CType(keys.GetField(cache, BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), Collections.Hashtable).Clear()
         Next
         CoreWebView2.Output.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' A test leaves its dashboard open (closing it runs End): it is hidden, so no later test finds
+    ''' it or sends to its page, and its 5-minute heartbeat timer is stopped, so a later tick does
+    ''' not check another test's trial.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim timer = GetType(frmDashboard).GetField("_heartbeatTimer", BindingFlags.Instance Or BindingFlags.NonPublic)
+        For Each dashboard In Application.OpenForms.OfType(Of frmDashboard)().ToList()
+            dashboard.Invoke(Sub()
+                                 CType(timer.GetValue(dashboard), Windows.Forms.Timer).Stop()
+                                 dashboard.Hide()
+                             End Sub)
+        Next
     End Sub
 
     ''' <summary>The database file of the stand-in SQL Server.</summary>
@@ -43,6 +59,13 @@ Public MustInherit Class ProgramTest
         Dim ui As New Thread(Sub()
                                  marshal = New Control()
                                  marshal.CreateControl()
+                                 ' Mono's WindowsFormsSynchronizationContext posts every Await's
+                                 ' continuation to one control, made by the first UI thread of the
+                                 ' process; this test's UI thread takes it over, as the program's
+                                 ' only UI thread has it (a finished test's thread runs none).
+                                 Dim context = GetType(WindowsFormsSynchronizationContext)
+                                 Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(context.TypeHandle)
+                                 context.GetField("invoke_control", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, marshal)
                                  ready.Set()
                                  If main Is Nothing Then Application.Run() Else main()
                              End Sub) With {.IsBackground = True}
