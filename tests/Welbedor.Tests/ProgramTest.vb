@@ -5,13 +5,15 @@ Imports Microsoft.Web.WebView2.Core
 
 ''' <summary>
 ''' Base of the tests: xunit makes one instance per test, so each test gets a fresh data folder
-''' (LocalApplicationData, ApplicationData and the registry under Home) and, once started, a UI
-''' thread of its own whose message loop is the program's.
+''' (LocalApplicationData, ApplicationData and the registry under Home). All tests share one UI
+''' thread, as the program has one: Mono's WindowsFormsSynchronizationContext sends every await's
+''' continuation to the thread that first used it.
 ''' </summary>
 Public MustInherit Class ProgramTest
+    Implements IDisposable
     ''' <summary>This test's folder: share/ is LocalApplicationData, config/ ApplicationData, registry/ the registry.</summary>
     Protected ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "welbedor-test-" & Guid.NewGuid().ToString("N"))
-    Private marshal As Control
+    Private Shared marshal As Control
 
     Protected Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "share"))
@@ -25,6 +27,20 @@ Public MustInherit Class ProgramTest
         CoreWebView2.Output.Clear()
     End Sub
 
+    ''' <summary>
+    ''' Disposes the forms this test left open, so that none of its forms or timers runs into the
+    ''' next test. They are disposed, not closed: the dashboard's Closed handler runs End. The
+    ''' login form goes last, as its going ends the message loop that PackagedStartup.Main runs.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If marshal Is Nothing Then Return
+        OnUi(Sub()
+                 For Each form In Application.OpenForms.Cast(Of Form)().OrderBy(Function(f) TypeOf f Is login_email).ToList()
+                     form.Dispose()
+                 Next
+             End Sub)
+    End Sub
+
     ''' <summary>The database file of the stand-in SQL Server.</summary>
     Protected ReadOnly Property Database As String
         Get
@@ -32,23 +48,29 @@ Public MustInherit Class ProgramTest
         End Get
     End Property
 
-    ''' <summary>Starts the program as its users do, PackagedStartup.Main, on a new STA thread.</summary>
+    ''' <summary>Starts the program as its users do, PackagedStartup.Main, on the UI thread.</summary>
     Protected Sub StartProgram()
         StartUi(Sub() PackagedStartup.Main({}))
     End Sub
 
-    ''' <summary>Starts a new STA thread whose message loop is main's (Application.Run when none).</summary>
+    ''' <summary>Starts the shared STA UI thread once, then runs main there (a message loop of its own, as PackagedStartup.Main runs, nests in it).</summary>
     Protected Sub StartUi(Optional main As Action = Nothing)
-        Dim ready As New ManualResetEventSlim()
-        Dim ui As New Thread(Sub()
-                                 marshal = New Control()
-                                 marshal.CreateControl()
-                                 ready.Set()
-                                 If main Is Nothing Then Application.Run() Else main()
-                             End Sub) With {.IsBackground = True}
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        ready.Wait()
+        If marshal Is Nothing Then
+            Dim ready As New ManualResetEventSlim()
+            Dim ui As New Thread(Sub()
+                                     marshal = New Control()
+                                     marshal.CreateControl()
+                                     SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                                     ready.Set()
+                                     Do
+                                         Application.Run()
+                                     Loop
+                                 End Sub) With {.IsBackground = True}
+            ui.SetApartmentState(ApartmentState.STA)
+            ui.Start()
+            ready.Wait()
+        End If
+        If main IsNot Nothing Then marshal.BeginInvoke(main)
     End Sub
 
     ''' <summary>Runs f on the UI thread and waits for its result.</summary>
