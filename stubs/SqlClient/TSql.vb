@@ -922,12 +922,17 @@ Namespace Global.System.Data.SqlClient
             End Using
         End Sub
 
-        ''' <summary>The DISK = value as a local path: a Windows path is split at its last backslash.</summary>
+        ''' <summary>
+        ''' The DISK = value as a local path. A Windows path is split after its last backslash: the
+        ''' folder keeps it, as the program's Directory.CreateDirectory("C:\backup\") names the folder here,
+        ''' whether or not MONO_IOMAP's Path.Combine put a "/" after it.
+        ''' </summary>
         Private Function DiskPath(t As List(Of Tok), diskAt As Integer) As String
             Dim withAt = Find(t, diskAt, "WITH")
             Dim p = Convert.ToString(Scalar(Cat("SELECT", t.GetRange(diskAt + 2, If(withAt < 0, t.Count, withAt) - diskAt - 2))))
             Dim cut = p.LastIndexOf("\"c)
-            If cut >= 0 AndAlso Not p.Contains("/") Then p = Path.Combine(p.Substring(0, cut), p.Substring(cut + 1))
+            ' Kept relative: under MONO_IOMAP File.Exists and Directory.Exists miss such a name after a full path.
+            If cut >= 0 Then Return p.Substring(0, cut + 1) & "/" & p.Substring(cut + 1).TrimStart("/"c)
             Return Path.GetFullPath(p)
         End Function
 
@@ -937,7 +942,7 @@ Namespace Global.System.Data.SqlClient
             Dim target = DiskPath(t, Find(t, 3, "DISK"))
             Dim source = DatabaseFile(name)
             If Not File.Exists(source) Then Throw New SqlException($"Database '{name}' does not exist.", 911)
-            If Not Directory.Exists(Path.GetDirectoryName(target)) Then
+            If Not Directory.Exists(target.Substring(0, target.LastIndexOf("/"c))) Then
                 Throw New SqlException($"Cannot open backup device '{target}'. Operating system error 3(The system cannot find the path specified.).", 3201)
             End If
             If File.Exists(target) Then
