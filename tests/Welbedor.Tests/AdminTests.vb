@@ -262,4 +262,69 @@ Public Class AdminTests
         Assert.Equal("[frmUsers] script: resetForm();", PostUser("updateUser", "omar", "pass4"))
         Assert.True(PasswordSecurity.Verify("pass4", Password("omar")))
     End Sub
+
+    ''' <summary>Every table's rows, to compare the data before and after a restore.</summary>
+    Private Function AllData() As List(Of String)
+        Return Sql("SELECT name FROM sqlite_master WHERE type = 'table' ORDER BY name").
+            SelectMany(Function(table) Sql("SELECT * FROM [" & table & "]").OrderBy(Function(r) r).Select(Function(r) table & ": " & r)).ToList()
+    End Function
+
+    ''' <summary>The backup page posts this message; waits for the page the form shows after it.</summary>
+    Private Function PostBackup(message As Object) As String
+        Dim before = Pages("frmBackupManager")
+        Send("frmBackupManager " & JsonSerializer.Serialize(message))
+        WaitForPages("frmBackupManager", before + 1)
+        Return Page("frmBackupManager")
+    End Function
+
+    ''' <summary>Waits for the open file dialog (Mono's is a Form of its own), types the path and clicks its open button.</summary>
+    Private Sub AnswerFileDialog(chosen As String)
+        Dim dialog As Form = Nothing
+        WaitFor(Function()
+                    dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "DialogForm" AndAlso f.Visible)
+                    Return dialog IsNot Nothing
+                End Function, "a file dialog")
+        OnUi(Sub()
+                 Dim owner = dialog.GetType().GetField("owner", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog)
+                 Dim member = Function(name As String) GetType(FileDialog).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(owner)
+                 CType(member("fileNameComboBox"), ComboBox).Text = chosen
+                 CType(member("openSaveButton"), Button).PerformClick()
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J36_Backups_are_created_listed_and_restored_from_the_list_and_from_a_chosen_file()
+        ToDashboard()
+        SeedSales()
+        Sidebar(Of frmBackupManager)("backup")
+        Dim atBackup = AllData()
+        Dim html = PostBackup(New With {.action = "backup"})
+        Assert.Contains("[frmBackupManager] script: alert('✅ تم حفظ النسخة الاحتياطية بنجاح!');", Printed())
+        Dim newest = Regex.Matches(html, "restoreBackup\(""(backup_\d{8}_\d{6}\.bak)""\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).Max()
+        Assert.Contains("<h3>" & Path.GetFileNameWithoutExtension(newest) & "</h3>", html)
+        ' A copy of it elsewhere, to be chosen in the file dialog (SQLite reads the folder's name as it is).
+        Dim chosen = Path.Combine(Home, "chosen.bak")
+        Using copy As New SqliteConnection("Data Source=" & Directory.GetFiles("C:\backup\", newest).Single() & ";Pooling=False"), cmd As New SqliteCommand("VACUUM INTO @file", copy)
+            copy.Open()
+            cmd.Parameters.AddWithValue("@file", chosen)
+            cmd.ExecuteNonQuery()
+        End Using
+
+        ' After the backup: a sale deleted, an item added, a loan paid.
+        Dim change = "DELETE FROM Sales; INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('غسالة', 1, 500, 700);
+                      UPDATE Installments SET Status = 'مدفوع', PaidAmount = Amount;"
+        Sql(change)
+        Assert.NotEqual(atBackup, AllData())
+        PostBackup(New With {.action = "restore", .file = newest})
+        Assert.Contains("[frmBackupManager] script: alert('🟢 تم استعادة النسخة الاحتياطية بنجاح!');", Printed())
+        Assert.Equal(atBackup, AllData())
+
+        Sql(change)
+        Dim before = Pages("frmBackupManager")
+        Send("frmBackupManager " & JsonSerializer.Serialize(New With {.action = "restore_from_file"}))
+        AnswerFileDialog(chosen)
+        WaitForPages("frmBackupManager", before + 1)
+        Assert.Contains("[frmBackupManager] script: alert('🟢 تم استعادة النسخة من الملف بنجاح!');", Printed())
+        Assert.Equal(atBackup, AllData())
+    End Sub
 End Class
