@@ -327,4 +327,55 @@ Public Class AdminTests
         Assert.Contains("[frmBackupManager] script: alert('🟢 تم استعادة النسخة من الملف بنجاح!');", Printed())
         Assert.Equal(atBackup, AllData())
     End Sub
+
+    <Fact>
+    Public Sub J37_WhatsApp_lists_due_and_late_installments_and_sends_to_normalised_numbers()
+        ToDashboard()
+        Dim day = Function(offset As Integer) DateTime.Today.AddDays(offset).ToString("yyyy-MM-dd")
+        ' Phones as people type them: Arabic-Indic digits with spaces, +964 with dashes and a
+        ' right-to-left mark, 00964 with Persian digits, and one with brackets.
+        Sql("INSERT INTO Customers (Name, Phone) VALUES ('أحمد', '٠٧٧٠ ١٢٣ ٤٥٦٧'), ('سعد', '" & ChrW(&H200F) & "+964 771-234-5678'), ('كريم', '00964۷۸۰۱۲۳۴۵۶۷'), ('ليث', '(0770) 1234567');
+             INSERT INTO Loans (CustomerID, PurchaseDate, TotalAmount, ReceivedAmount, RemainingAmount) VALUES
+                 (1, '2020-01-01', 1000, 0, 1000), (2, '2020-01-01', 1000, 0, 1000), (3, '2020-01-01', 1000, 0, 1000), (4, '2020-01-01', 1000, 0, 1000);
+             INSERT INTO Installments (LoanID, Amount, DueDate, Status, PaidAmount) VALUES
+                 (1, 250, '" & day(0) & "', 'غير مدفوع', 0), (1, 250, '" & day(1) & "', 'غير مدفوع', 0),
+                 (2, 250, '" & day(-3) & "', 'جزئي', 100), (2, 250, '" & day(-40) & "', 'مدفوع', 250),
+                 (3, 250, '" & day(-10) & "', 'غير مدفوع', 0), (3, 250, '" & day(-70) & "', 'جزئي', 250),
+                 (4, 250, '" & day(-20) & "', 'غير مدفوع', 0);")
+        Sidebar(Of frmWhatsappView)("whatsapp")
+        Dim listed = Regex.Matches(Page("frmWhatsappView"), "<tr( class='late')?>\s*<td><input type='checkbox'></td>\s*<td>(.*?)</td><td>(.*?)</td><td>(.*?)</td><td>(.*?)</td><td>(.*?)</td>").Cast(Of Match)().ToList()
+        ' Due today first, then the late ones, latest due first; paid, settled and future ones are left out.
+        Assert.Equal({"|أحمد|٠٧٧٠ ١٢٣ ٤٥٦٧|" & day(0) & "|استحقاق اليوم",
+                      " class='late'|سعد|" & ChrW(&H200F) & "+964 771-234-5678|" & day(-3) & "|متأخر عن السداد",
+                      " class='late'|كريم|00964۷۸۰۱۲۳۴۵۶۷|" & day(-10) & "|متأخر عن السداد",
+                      " class='late'|ليث|(0770) 1234567|" & day(-20) & "|متأخر عن السداد"},
+                     listed.Select(Function(m) String.Join("|", m.Groups(1).Value, m.Groups(2).Value, m.Groups(4).Value, m.Groups(5).Value, m.Groups(6).Value)))
+        Assert.Equal({250D, 150D, 250D, 250D}, listed.Select(Function(m) Decimal.Parse(m.Groups(3).Value, Globalization.CultureInfo.InvariantCulture)))
+
+        ' Every row ticked and sent. At start the program points Selenium at the Windows Selenium
+        ' Manager (SE_MANAGER_PATH), which can't run here, so no driver starts and each valid number
+        ' is reported as not sent. Should a driver start after all, Selenium Manager stays offline
+        ' and every page goes to a closed local port, so nothing leaves the machine.
+        Dim saved = {"SE_OFFLINE", "https_proxy", "no_proxy"}.ToDictionary(Function(v) v, Function(v) Environment.GetEnvironmentVariable(v))
+        Environment.SetEnvironmentVariable("SE_OFFLINE", "true")
+        Environment.SetEnvironmentVariable("https_proxy", "http://127.0.0.1:9")
+        Environment.SetEnvironmentVariable("no_proxy", "localhost,127.0.0.1")
+        Dim summary As String
+        Try
+            Dim data = listed.Select(Function(m) New With {.name = m.Groups(2).Value, .amount = m.Groups(3).Value, .phone = m.Groups(4).Value})
+            Send("frmWhatsappView " & JsonSerializer.Serialize(New With {.action = "sendMessages", data}))
+            ' Where chromium does start, the form first asks for the WhatsApp Web login.
+            Do
+                summary = AnswerMessageBox()
+            Loop Until summary.StartsWith("ملخص الإرسال: ")
+        Finally
+            For Each v In saved
+                Environment.SetEnvironmentVariable(v.Key, v.Value)
+            Next
+        End Try
+        Assert.Equal("ملخص الإرسال: ✅ تم إرسال الرسائل." & vbCrLf &
+                     "❌ الأرقام غير الصالحة (يجب أن تبدأ بـ 07 وطولها 11):" & vbCrLf & "(0770) 1234567" & vbCrLf &
+                     "⚠ الأرقام التي لم يتم الإرسال لها (قد لا يوجد واتساب أو فشل الإرسال):" & vbCrLf &
+                     String.Join(vbCrLf, "07701234567", "07712345678", "07801234567"), summary)
+    End Sub
 End Class
