@@ -262,4 +262,120 @@ Public Class AdminTests
         Assert.Equal("[frmUsers] script: resetForm();", PostUser("updateUser", "omar", "pass4"))
         Assert.True(PasswordSecurity.Verify("pass4", Password("omar")))
     End Sub
+
+    ''' <summary>Every table's rows, to compare the data before and after a restore.</summary>
+    Private Function AllData() As List(Of String)
+        Return Sql("SELECT name FROM sqlite_master WHERE type = 'table' ORDER BY name").
+            SelectMany(Function(table) Sql("SELECT * FROM [" & table & "]").OrderBy(Function(r) r).Select(Function(r) table & ": " & r)).ToList()
+    End Function
+
+    ''' <summary>The backup page posts this message; waits for the page the form shows after it.</summary>
+    Private Function PostBackup(message As Object) As String
+        Dim before = Pages("frmBackupManager")
+        Send("frmBackupManager " & JsonSerializer.Serialize(message))
+        WaitForPages("frmBackupManager", before + 1)
+        Return Page("frmBackupManager")
+    End Function
+
+    ''' <summary>Waits for the open file dialog (Mono's is a Form of its own), types the path and clicks its open button.</summary>
+    Private Sub AnswerFileDialog(chosen As String)
+        Dim dialog As Form = Nothing
+        WaitFor(Function()
+                    dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "DialogForm" AndAlso f.Visible)
+                    Return dialog IsNot Nothing
+                End Function, "a file dialog")
+        OnUi(Sub()
+                 Dim owner = dialog.GetType().GetField("owner", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog)
+                 Dim member = Function(name As String) GetType(FileDialog).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(owner)
+                 CType(member("fileNameComboBox"), ComboBox).Text = chosen
+                 CType(member("openSaveButton"), Button).PerformClick()
+             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J36_Backups_are_created_listed_and_restored_from_the_list_and_from_a_chosen_file()
+        ToDashboard()
+        SeedSales()
+        Sidebar(Of frmBackupManager)("backup")
+        Dim atBackup = AllData()
+        Dim html = PostBackup(New With {.action = "backup"})
+        Assert.Contains("[frmBackupManager] script: alert('✅ تم حفظ النسخة الاحتياطية بنجاح!');", Printed())
+        Dim newest = Regex.Matches(html, "restoreBackup\(""(backup_\d{8}_\d{6}\.bak)""\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).Max()
+        Assert.Contains("<h3>" & Path.GetFileNameWithoutExtension(newest) & "</h3>", html)
+        ' A copy of it elsewhere, to be chosen in the file dialog (SQLite reads the folder's name as it is).
+        Dim chosen = Path.Combine(Home, "chosen.bak")
+        Using copy As New SqliteConnection("Data Source=" & Directory.GetFiles("C:\backup\", newest).Single() & ";Pooling=False"), cmd As New SqliteCommand("VACUUM INTO @file", copy)
+            copy.Open()
+            cmd.Parameters.AddWithValue("@file", chosen)
+            cmd.ExecuteNonQuery()
+        End Using
+
+        ' After the backup: a sale deleted, an item added, a loan paid.
+        Dim change = "DELETE FROM Sales; INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('غسالة', 1, 500, 700);
+                      UPDATE Installments SET Status = 'مدفوع', PaidAmount = Amount;"
+        Sql(change)
+        Assert.NotEqual(atBackup, AllData())
+        PostBackup(New With {.action = "restore", .file = newest})
+        Assert.Contains("[frmBackupManager] script: alert('🟢 تم استعادة النسخة الاحتياطية بنجاح!');", Printed())
+        Assert.Equal(atBackup, AllData())
+
+        Sql(change)
+        Dim before = Pages("frmBackupManager")
+        Send("frmBackupManager " & JsonSerializer.Serialize(New With {.action = "restore_from_file"}))
+        AnswerFileDialog(chosen)
+        WaitForPages("frmBackupManager", before + 1)
+        Assert.Contains("[frmBackupManager] script: alert('🟢 تم استعادة النسخة من الملف بنجاح!');", Printed())
+        Assert.Equal(atBackup, AllData())
+    End Sub
+
+    <Fact>
+    Public Sub J37_WhatsApp_lists_due_and_late_installments_and_sends_to_normalised_numbers()
+        ToDashboard()
+        Dim day = Function(offset As Integer) DateTime.Today.AddDays(offset).ToString("yyyy-MM-dd")
+        ' Phones as people type them: Arabic-Indic digits with spaces, +964 with dashes and a
+        ' right-to-left mark, 00964 with Persian digits, and one with brackets.
+        Sql("INSERT INTO Customers (Name, Phone) VALUES ('أحمد', '٠٧٧٠ ١٢٣ ٤٥٦٧'), ('سعد', '" & ChrW(&H200F) & "+964 771-234-5678'), ('كريم', '00964۷۸۰۱۲۳۴۵۶۷'), ('ليث', '(0770) 1234567');
+             INSERT INTO Loans (CustomerID, PurchaseDate, TotalAmount, ReceivedAmount, RemainingAmount) VALUES
+                 (1, '2020-01-01', 1000, 0, 1000), (2, '2020-01-01', 1000, 0, 1000), (3, '2020-01-01', 1000, 0, 1000), (4, '2020-01-01', 1000, 0, 1000);
+             INSERT INTO Installments (LoanID, Amount, DueDate, Status, PaidAmount) VALUES
+                 (1, 250, '" & day(0) & "', 'غير مدفوع', 0), (1, 250, '" & day(1) & "', 'غير مدفوع', 0),
+                 (2, 250, '" & day(-3) & "', 'جزئي', 100), (2, 250, '" & day(-40) & "', 'مدفوع', 250),
+                 (3, 250, '" & day(-10) & "', 'غير مدفوع', 0), (3, 250, '" & day(-70) & "', 'جزئي', 250),
+                 (4, 250, '" & day(-20) & "', 'غير مدفوع', 0);")
+        Sidebar(Of frmWhatsappView)("whatsapp")
+        Dim listed = Regex.Matches(Page("frmWhatsappView"), "<tr( class='late')?>\s*<td><input type='checkbox'></td>\s*<td>(.*?)</td><td>(.*?)</td><td>(.*?)</td><td>(.*?)</td><td>(.*?)</td>").Cast(Of Match)().ToList()
+        ' Due today first, then the late ones, latest due first; paid, settled and future ones are left out.
+        Assert.Equal({"|أحمد|٠٧٧٠ ١٢٣ ٤٥٦٧|" & day(0) & "|استحقاق اليوم",
+                      " class='late'|سعد|" & ChrW(&H200F) & "+964 771-234-5678|" & day(-3) & "|متأخر عن السداد",
+                      " class='late'|كريم|00964۷۸۰۱۲۳۴۵۶۷|" & day(-10) & "|متأخر عن السداد",
+                      " class='late'|ليث|(0770) 1234567|" & day(-20) & "|متأخر عن السداد"},
+                     listed.Select(Function(m) String.Join("|", m.Groups(1).Value, m.Groups(2).Value, m.Groups(4).Value, m.Groups(5).Value, m.Groups(6).Value)))
+        Assert.Equal({250D, 150D, 250D, 250D}, listed.Select(Function(m) Decimal.Parse(m.Groups(3).Value, Globalization.CultureInfo.InvariantCulture)))
+
+        ' Every row ticked and sent. At start the program points Selenium at the Windows Selenium
+        ' Manager (SE_MANAGER_PATH), which can't run here, so no driver starts and each valid number
+        ' is reported as not sent. Should a driver start after all, Selenium Manager stays offline
+        ' and every page goes to a closed local port, so nothing leaves the machine.
+        Dim saved = {"SE_OFFLINE", "https_proxy", "no_proxy"}.ToDictionary(Function(v) v, Function(v) Environment.GetEnvironmentVariable(v))
+        Environment.SetEnvironmentVariable("SE_OFFLINE", "true")
+        Environment.SetEnvironmentVariable("https_proxy", "http://127.0.0.1:9")
+        Environment.SetEnvironmentVariable("no_proxy", "localhost,127.0.0.1")
+        Dim summary As String
+        Try
+            Dim data = listed.Select(Function(m) New With {.name = m.Groups(2).Value, .amount = m.Groups(3).Value, .phone = m.Groups(4).Value})
+            Send("frmWhatsappView " & JsonSerializer.Serialize(New With {.action = "sendMessages", data}))
+            ' Where chromium does start, the form first asks for the WhatsApp Web login.
+            Do
+                summary = AnswerMessageBox()
+            Loop Until summary.StartsWith("ملخص الإرسال: ")
+        Finally
+            For Each v In saved
+                Environment.SetEnvironmentVariable(v.Key, v.Value)
+            Next
+        End Try
+        Assert.Equal("ملخص الإرسال: ✅ تم إرسال الرسائل." & vbCrLf &
+                     "❌ الأرقام غير الصالحة (يجب أن تبدأ بـ 07 وطولها 11):" & vbCrLf & "(0770) 1234567" & vbCrLf &
+                     "⚠ الأرقام التي لم يتم الإرسال لها (قد لا يوجد واتساب أو فشل الإرسال):" & vbCrLf &
+                     String.Join(vbCrLf, "07701234567", "07712345678", "07801234567"), summary)
+    End Sub
 End Class
