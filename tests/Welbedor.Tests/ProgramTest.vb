@@ -15,23 +15,6 @@ Public MustInherit Class ProgramTest
     Protected ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "welbedor-test-" & Guid.NewGuid().ToString("N"))
     Private Shared marshal As Control
 
-    ''' <summary>
-    ''' Mono's WindowsFormsSynchronizationContext posts every await's continuation to one control,
-    ''' made on the thread that first uses it. That thread is made here and lives as long as the tests,
-    ''' so the awaits of later tests still run after a test's UI thread ends (its main form closed).
-    ''' </summary>
-    Shared Sub New()
-        Dim ready As New ManualResetEventSlim()
-        Dim posts As New Thread(Sub()
-                                    Dim context As New WindowsFormsSynchronizationContext()
-                                    ready.Set()
-                                    Application.Run()
-                                End Sub) With {.IsBackground = True}
-        posts.SetApartmentState(ApartmentState.STA)
-        posts.Start()
-        ready.Wait()
-    End Sub
-
     Protected Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "share"))
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, "config"))
