@@ -375,7 +375,7 @@ Public Class LoginDashboardTests
         Dim save = Send("frmSettings {""action"":""save"",""StoreName"":""متجر"",""Address"":"""",""Phone1"":"""",""Phone2"":"""",""FacebookPage"":"""",""TelegramID"":"" 12345 "",""Notes"":"""",""LogoPath"":""""}")
         AnswerMessageBox()
         save.Wait()
-        Dim folder = Path.Combine(Environment.CurrentDirectory, "C:\backup")
+        Dim folder = "C:\backup"
         Dim before = If(Directory.Exists(folder), Directory.GetFiles(folder), New String() {})
 
         ' The routine the dashboard's closing awaits before it ends the program.
