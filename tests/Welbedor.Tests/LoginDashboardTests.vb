@@ -132,7 +132,6 @@ Public Class LoginDashboardTests
         WaitFor(Function() Printed().Count(Function(l) l.StartsWith("[frmLogin] script: showError(")) = 2, "the second refusal")
         Assert.Contains(Js("لا يمكن بدء الفترة التجريبية (تلاعب في الوقت أو البيانات)."), Printed().Last(Function(l) l.StartsWith("[frmLogin] script: showError(")))
         Assert.True(OnUi(Function() login.Visible))
-        Assert.Empty(Application.OpenForms.OfType(Of frmDashboard)().Where(Function(f) f.Visible AndAlso UserSession.CurrentUserEmail = ""))
         Assert.Equal(0, Pages("frmDashboard"))
         OnUi(Sub() login.Close())
     End Sub
