@@ -13,23 +13,6 @@ Public MustInherit Class ProgramTest
     Protected ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "welbedor-test-" & Guid.NewGuid().ToString("N"))
     Private marshal As Control
 
-    ''' <summary>
-    ''' Mono's WindowsFormsSynchronizationContext posts every Await continuation to one control,
-    ''' made on the thread that first uses the type; that thread must outlive every test, or a test
-    ''' after one whose program has ended (its main form closed) waits in vain.
-    ''' </summary>
-    Shared Sub New()
-        Dim ready As New ManualResetEventSlim()
-        Dim keeper As New Thread(Sub()
-                                     Dim context As New WindowsFormsSynchronizationContext()
-                                     ready.Set()
-                                     Application.Run()
-                                 End Sub) With {.IsBackground = True}
-        keeper.SetApartmentState(ApartmentState.STA)
-        keeper.Start()
-        ready.Wait()
-    End Sub
-
     Protected Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "share"))
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Home, "config"))
@@ -60,6 +43,12 @@ Public MustInherit Class ProgramTest
         Dim ui As New Thread(Sub()
                                  marshal = New Control()
                                  marshal.CreateControl()
+                                 ' Mono's WindowsFormsSynchronizationContext posts every Await
+                                 ' continuation to one shared control; it is this thread's, as the
+                                 ' program's one UI thread would be, and not a thread that has ended.
+                                 Dim context = GetType(WindowsFormsSynchronizationContext)
+                                 Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(context.TypeHandle)
+                                 context.GetField("invoke_control", BindingFlags.Static Or BindingFlags.NonPublic)?.SetValue(Nothing, marshal)
                                  ready.Set()
                                  If main Is Nothing Then Application.Run() Else main()
                              End Sub) With {.IsBackground = True}
