@@ -5,15 +5,21 @@ Imports Microsoft.Web.WebView2.Core
 
 ''' <summary>
 ''' Base of the tests: xunit makes one instance per test, so each test gets a fresh data folder
-''' (LocalApplicationData, ApplicationData and the registry under Home). All tests share one UI
-''' thread, as the program has one: Mono's WindowsFormsSynchronizationContext sends every await's
-''' continuation to the thread that first used it.
+''' (LocalApplicationData, ApplicationData and the registry under Home) and, once started, a UI
+''' thread of its own whose message loop is the program's.
 ''' </summary>
 Public MustInherit Class ProgramTest
     Implements IDisposable
     ''' <summary>This test's folder: share/ is LocalApplicationData, config/ ApplicationData, registry/ the registry.</summary>
     Protected ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "welbedor-test-" & Guid.NewGuid().ToString("N"))
-    Private Shared marshal As Control
+    Private marshal As Control
+    Private ui As Thread
+
+    Shared Sub New()
+        ' An error that escapes a form (an Async Sub that goes on after its test) is printed; it
+        ' must not end the UI thread of the test that runs then.
+        AddHandler Application.ThreadException, Sub(sender, e) Console.WriteLine("[ui] " & e.Exception.ToString())
+    End Sub
 
     Protected Sub New()
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Home, "share"))
@@ -28,16 +34,17 @@ Public MustInherit Class ProgramTest
     End Sub
 
     ''' <summary>
-    ''' Disposes the forms this test left open, so that none of its forms or timers runs into the
-    ''' next test. They are disposed, not closed: the dashboard's Closed handler runs End. The
-    ''' login form goes last, as its going ends the message loop that PackagedStartup.Main runs.
+    ''' Ends this test's UI thread, so that no form or timer of it runs beside the next test's.
+    ''' Its forms are disposed, not closed (the dashboard's Closed handler runs End), the login form
+    ''' last, as its going ends the thread's message loop.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If marshal Is Nothing Then Return
+        If ui Is Nothing OrElse Not ui.IsAlive Then Return
         OnUi(Sub()
-                 For Each form In Application.OpenForms.Cast(Of Form)().OrderBy(Function(f) TypeOf f Is login_email).ToList()
+                 For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) Not f.InvokeRequired).OrderBy(Function(f) TypeOf f Is login_email).ToList()
                      form.Dispose()
                  Next
+                 Application.ExitThread()
              End Sub)
     End Sub
 
@@ -48,29 +55,29 @@ Public MustInherit Class ProgramTest
         End Get
     End Property
 
-    ''' <summary>Starts the program as its users do, PackagedStartup.Main, on the UI thread.</summary>
+    ''' <summary>Starts the program as its users do, PackagedStartup.Main, on a new STA thread.</summary>
     Protected Sub StartProgram()
         StartUi(Sub() PackagedStartup.Main({}))
     End Sub
 
-    ''' <summary>Starts the shared STA UI thread once, then runs main there (a message loop of its own, as PackagedStartup.Main runs, nests in it).</summary>
+    ''' <summary>Starts a new STA thread whose message loop is main's (Application.Run when none).</summary>
     Protected Sub StartUi(Optional main As Action = Nothing)
-        If marshal Is Nothing Then
-            Dim ready As New ManualResetEventSlim()
-            Dim ui As New Thread(Sub()
-                                     marshal = New Control()
-                                     marshal.CreateControl()
-                                     SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                                     ready.Set()
-                                     Do
-                                         Application.Run()
-                                     Loop
-                                 End Sub) With {.IsBackground = True}
-            ui.SetApartmentState(ApartmentState.STA)
-            ui.Start()
-            ready.Wait()
-        End If
-        If main IsNot Nothing Then marshal.BeginInvoke(main)
+        Dim ready As New ManualResetEventSlim()
+        ui = New Thread(Sub()
+                                 marshal = New Control()
+                                 marshal.CreateControl()
+                                 ' Mono's WindowsFormsSynchronizationContext sends every Await's
+                                 ' continuation to one shared control: this thread's, as the program's
+                                 ' one UI thread would be, and not an earlier test's.
+                                 Dim context = GetType(WindowsFormsSynchronizationContext)
+                                 Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(context.TypeHandle)
+                                 context.GetField("invoke_control", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, marshal)
+                                 ready.Set()
+                                 If main Is Nothing Then Application.Run() Else main()
+                             End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        ready.Wait()
     End Sub
 
     ''' <summary>Runs f on the UI thread and waits for its result.</summary>
