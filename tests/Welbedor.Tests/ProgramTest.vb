@@ -40,12 +40,14 @@ Public MustInherit Class ProgramTest
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If ui Is Nothing OrElse Not ui.IsAlive Then Return
-        OnUi(Sub()
-                 For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) Not f.InvokeRequired).OrderBy(Function(f) TypeOf f Is login_email).ToList()
-                     form.Dispose()
-                 Next
-                 Application.ExitThread()
-             End Sub)
+        ' Not Invoke: a thread whose login the test closed may be ending, and would never answer.
+        Dim done = marshal.BeginInvoke(Sub()
+                                           For Each form In Application.OpenForms.Cast(Of Form)().Where(Function(f) Not f.InvokeRequired).OrderBy(Function(f) TypeOf f Is login_email).ToList()
+                                               form.Dispose()
+                                           Next
+                                           Application.ExitThread()
+                                       End Sub)
+        done.AsyncWaitHandle.WaitOne(10000)
     End Sub
 
     ''' <summary>The database file of the stand-in SQL Server.</summary>
