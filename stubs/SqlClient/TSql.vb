@@ -925,17 +925,15 @@ Namespace Global.System.Data.SqlClient
         ''' <summary>
         ''' The DISK = value as a local path. A Windows path is split after its last backslash: the
         ''' folder keeps it, as the program's Directory.CreateDirectory("C:\backup\") names the folder here,
-        ''' whether or not MONO_IOMAP's Path.Combine put a "/" after it.
+        ''' whether or not Path.Combine put a "/" after it.
         ''' </summary>
         Private Function DiskPath(t As List(Of Tok), diskAt As Integer) As String
             Dim withAt = Find(t, diskAt, "WITH")
             Dim p = Convert.ToString(Scalar(Cat("SELECT", t.GetRange(diskAt + 2, If(withAt < 0, t.Count, withAt) - diskAt - 2))))
             Dim cut = p.LastIndexOf("\"c)
-            ' Kept relative: under MONO_IOMAP File.Exists and Directory.Exists miss such a name after a full path.
             ' A "/" further on was put by Path.Combine after a folder named without the backslash
             ' (Path.Combine("C:\backup", name)): that folder is the part before it.
-            If cut >= 0 AndAlso p.LastIndexOf("/"c) > cut + 1 Then Return p
-            If cut >= 0 Then Return p.Substring(0, cut + 1) & "/" & p.Substring(cut + 1).TrimStart("/"c)
+            If cut >= 0 AndAlso p.LastIndexOf("/"c) <= cut + 1 Then p = p.Substring(0, cut + 1) & "/" & p.Substring(cut + 1).TrimStart("/"c)
             Return Path.GetFullPath(p)
         End Function
 

@@ -190,9 +190,6 @@ Namespace Global.Microsoft.Web.WebView2.Core
                 page = page.Replace("https://" & host.Key & "/", New Uri(host.Value & "/").AbsoluteUri)
             Next
             Dim pdf = Path.GetFullPath(resultFilePath)
-            ' Under MONO_IOMAP a backslash in the name is a folder separator to FileStream's check of
-            ' the folder, though not to CreateDirectory or File.Exists: make the folder as it sees it.
-            Directory.CreateDirectory(Path.GetDirectoryName(pdf))
             Return Task.Run(Function()
                                 Dim work = Path.Combine(Path.GetTempPath(), "welbedor-pdf-" & Guid.NewGuid().ToString("N"))
                                 Directory.CreateDirectory(work)

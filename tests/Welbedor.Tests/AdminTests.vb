@@ -293,7 +293,7 @@ Public Class AdminTests
     End Sub
 
     <Fact>
-    Public Sub J36_Backups_are_created_listed_and_restored_from_the_list_and_from_a_chosen_file()
+    Public Sub J36_Backups_are_created_listed_restored_from_the_list_and_from_a_chosen_file_and_deleted()
         ToDashboard()
         SeedSales()
         Sidebar(Of frmBackupManager)("backup")
@@ -326,6 +326,10 @@ Public Class AdminTests
         WaitForPages("frmBackupManager", before + 1)
         Assert.Contains("[frmBackupManager] script: alert('🟢 تم استعادة النسخة من الملف بنجاح!');", Printed())
         Assert.Equal(atBackup, AllData())
+
+        html = PostBackup(New With {.action = "delete", .file = newest})
+        Assert.Empty(Directory.GetFiles("C:\backup\", newest))
+        Assert.DoesNotContain(newest, html)
     End Sub
 
     <Fact>
