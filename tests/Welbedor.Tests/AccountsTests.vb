@@ -2,7 +2,6 @@ Imports System.Globalization
 Imports System.Reflection
 Imports System.Text.Json
 Imports System.Text.RegularExpressions
-Imports Microsoft.Data.Sqlite
 
 ''' <summary>Accounts_Guide (statements, delete, print, print all), the loan report and its WhatsApp invoice.</summary>
 Public Class AccountsTests
@@ -15,22 +14,8 @@ Public Class AccountsTests
         Send("""{\""action\"":\""trial\""}""")
         OpenForm(Of frmDashboard)()
         WaitForLine("[frmDashboard] page: ")
-        Ask("INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('ثلاجة', 5, 450, 600)")
+        Sql("INSERT INTO add_item (materialName, quantity, purchasePrice, salePrice) VALUES ('ثلاجة', 5, 450, 600)")
     End Sub
-
-    ''' <summary>Runs sql on the program's database and returns the rows, columns joined by "|".</summary>
-    Private Function Ask(sql As String) As List(Of String)
-        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False")
-            db.Open()
-            Using cmd As New SqliteCommand(sql, db), r = cmd.ExecuteReader()
-                Dim rows As New List(Of String)
-                While r.Read()
-                    rows.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i), CultureInfo.InvariantCulture))))
-                End While
-                Return rows
-            End Using
-        End Using
-    End Function
 
     ''' <summary>
     ''' Saves a loan through frmLoanEntry as its page does (sidebar "add-loan", then saveLoan):
@@ -111,9 +96,9 @@ Public Class AccountsTests
     Public Sub J23_Deleting_a_loan_returns_its_stock_and_drops_its_installments_and_payments()
         OpenDashboard()
         SaveLoan("علي حسن", "07701234567", Date.Today.AddMonths(-2), 3, paid:=1, quantity:=2)
-        Assert.Equal({"3"}, Ask("SELECT quantity FROM add_item"))
+        Assert.Equal({"3"}, Sql("SELECT quantity FROM add_item"))
         ' A payment on record, as the payment forms write it.
-        Ask("INSERT INTO PaymentHistory (LoanID, InstallmentID, Amount, PaymentDate, PaymentType, IsExcessPayment)
+        Sql("INSERT INTO PaymentHistory (LoanID, InstallmentID, Amount, PaymentDate, PaymentType, IsExcessPayment)
              SELECT LoanID, InstallmentID, Amount, PayDate, 'كامل', 0 FROM Installments WHERE Status = 'مدفوع'")
         OpenAccounts()
 
@@ -122,20 +107,20 @@ Public Class AccountsTests
         Assert.Equal("نجاح: تم حذف الفاتورة وإرجاع المواد إلى المخزن بنجاح.", AnswerMessageBox())
         Assert.True(sent.Wait(60000))
         Assert.Contains("[Accounts_Guide] script: document.getElementById('cardsContainer').innerHTML = ``;", Printed().Skip(mark))
-        Assert.Equal({"5"}, Ask("SELECT quantity FROM add_item"))
-        Assert.Equal({"0|0|0|0"}, Ask("SELECT (SELECT COUNT(*) FROM Loans), (SELECT COUNT(*) FROM LoanItems), (SELECT COUNT(*) FROM Installments), (SELECT COUNT(*) FROM PaymentHistory)"))
+        Assert.Equal({"5"}, Sql("SELECT quantity FROM add_item"))
+        Assert.Equal({"0|0|0|0"}, Sql("SELECT (SELECT COUNT(*) FROM Loans), (SELECT COUNT(*) FROM LoanItems), (SELECT COUNT(*) FROM Installments), (SELECT COUNT(*) FROM PaymentHistory)"))
 
         ' A loan that is no longer there: refused, nothing changed.
         sent = Send("Accounts_Guide {""action"":""delete"",""loanId"":1}")
         Assert.Equal("خطأ: حدث خطأ أثناء حذف الفاتورة وإرجاع المواد: لم يتم العثور على الفاتورة المحددة للحذف.", AnswerMessageBox())
         Assert.True(sent.Wait(60000))
-        Assert.Equal({"5"}, Ask("SELECT quantity FROM add_item"))
+        Assert.Equal({"5"}, Sql("SELECT quantity FROM add_item"))
     End Sub
 
     <Fact>
     Public Sub J24_J26_Print_opens_the_loan_report_with_store_items_installments_and_totals()
         OpenDashboard()
-        Ask("INSERT INTO StoreSettings (StoreName, Notes) VALUES ('متجر النور', 'سطر أول' || char(13, 10) || 'سطر ثان')")
+        Sql("INSERT INTO StoreSettings (StoreName, Notes) VALUES ('متجر النور', 'سطر أول' || char(13, 10) || 'سطر ثان')")
         SaveLoan("علي حسن", "07701234567", Date.Today, 3, paid:=1, quantity:=2)
         OpenAccounts()
         Post("{""action"":""print"",""loanId"":1}")

@@ -56,20 +56,6 @@ Public Class AdminTests
         Return Printed().Where(Function(l) l.StartsWith("[" & formName & "] script: ")).ToList()
     End Function
 
-    ''' <summary>Runs SQL on the program's database and returns the rows, columns joined by "|".</summary>
-    Private Function Sql(text As String) As List(Of String)
-        Dim result As New List(Of String)
-        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False"), cmd As New SqliteCommand(text, db)
-            db.Open()
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    result.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i)))))
-                End While
-            End Using
-        End Using
-        Return result
-    End Function
-
     ''' <summary>
     ''' The rows saveLoan and saveSale write: a fridge sold on installments in January 2020 (cost
     ''' 900, price 1200, one installment paid, one late) and two fans sold for cash in February

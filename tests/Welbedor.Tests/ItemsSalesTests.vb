@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Text.Json
-Imports Microsoft.Data.Sqlite
 
 ''' <summary>
 ''' Items and stock (J12–J15) and cash sales (J28–J32), through the dashboard's sidebar after a
@@ -25,20 +24,6 @@ Public Class ItemsSalesTests
         Send("frmDashboard """ & id & """").Wait()
         OpenForm(Of T)()
         Return PageOf(WaitForLine("[" & pageName & "] page: "))
-    End Function
-
-    ''' <summary>Runs sql on the program's database; each row as its values joined by "|".</summary>
-    Private Function Ask(sql As String) As List(Of String)
-        Dim rows As New List(Of String)
-        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False")
-            db.Open()
-            Using cmd As New SqliteCommand(sql, db), r = cmd.ExecuteReader()
-                While r.Read()
-                    rows.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i), Globalization.CultureInfo.InvariantCulture))))
-                End While
-            End Using
-        End Using
-        Return rows
     End Function
 
     ''' <summary>The page's submitForm message for an item.</summary>
@@ -71,12 +56,12 @@ Public Class ItemsSalesTests
     End Function
 
     Private Sub SeedItem(name As String, barcode As String, quantity As Integer)
-        Ask($"INSERT INTO add_item (materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice) VALUES ('{name}', '{barcode}', {quantity}, 900, 1100, 1200)")
+        Sql($"INSERT INTO add_item (materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice) VALUES ('{name}', '{barcode}', {quantity}, 900, 1100, 1200)")
     End Sub
 
     ''' <summary>A sale already saved (stock already taken) of quantity of item 1 on date.</summary>
     Private Sub SeedSale(customer As String, saleDate As DateTime, quantity As Integer)
-        Ask($"INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('{customer}', '0770', '{saleDate:yyyy-MM-dd}', {quantity * 1100});
+        Sql($"INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('{customer}', '0770', '{saleDate:yyyy-MM-dd}', {quantity * 1100});
               INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (last_insert_rowid(), 1, 'ثلاجة', {quantity}, 1100, 900);")
     End Sub
 
@@ -98,7 +83,7 @@ Public Class ItemsSalesTests
         Dim save = Send("frm_add_item " & ItemMessage("insert", "ثلاجة", "111", "5"))
         Assert.Equal("نجاح: ✅ تمت إضافة المادة بنجاح", AnswerMessageBox())
         save.Wait()
-        Assert.Equal({"ثلاجة|111|5|900|1100|1200|المورد"}, Ask("SELECT materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice, supplier FROM add_item"))
+        Assert.Equal({"ثلاجة|111|5|900|1100|1200|المورد"}, Sql("SELECT materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice, supplier FROM add_item"))
         Dim pages = Printed().Where(Function(l) l.StartsWith("[frm_add_item] page: ")).ToList()
         Assert.Equal(2, pages.Count)
         Assert.Contains("data-name=""" & WebUtility.HtmlEncode("ثلاجة") & """", PageOf(pages.Last()))
@@ -112,7 +97,7 @@ Public Class ItemsSalesTests
         Dim save = Send("frm_add_item " & ItemMessage("update", "ثلاجة كبيرة", "112", "7", id:=1, originalQuantity:=5, purchasePrice:="950"))
         Assert.Equal("نجاح: ✅ تم تحديث المادة بنجاح", AnswerMessageBox())
         save.Wait()
-        Assert.Equal({"ثلاجة كبيرة|112|7|950"}, Ask("SELECT materialName, barcode, quantity, purchasePrice FROM add_item"))
+        Assert.Equal({"ثلاجة كبيرة|112|7|950"}, Sql("SELECT materialName, barcode, quantity, purchasePrice FROM add_item"))
     End Sub
 
     <Fact>
@@ -125,7 +110,7 @@ Public Class ItemsSalesTests
         Dim delete = Send("frm_add_item {""action"":""delete"",""id"":1}")
         Assert.Equal("نجاح: ✅ تم حذف المادة بنجاح", AnswerMessageBox())
         delete.Wait()
-        Assert.Equal({"غسالة"}, Ask("SELECT materialName FROM add_item"))
+        Assert.Equal({"غسالة"}, Sql("SELECT materialName FROM add_item"))
     End Sub
 
     <Fact>
@@ -154,7 +139,7 @@ Public Class ItemsSalesTests
             Assert.Equal(c.Item2, AnswerMessageBox())
             save.Wait()
         Next
-        Assert.Empty(Ask("SELECT id FROM add_item"))
+        Assert.Empty(Sql("SELECT id FROM add_item"))
     End Sub
 
     <Fact>
@@ -171,12 +156,12 @@ Public Class ItemsSalesTests
         Assert.StartsWith("تنبيه: ⚠️ المادة (ثلاجة) موجودة مسبقًا وكميتها 5،", AnswerMessageBox("No"))
         Assert.Equal("إلغاء: ❌ لم يتم تنفيذ أي عملية.", AnswerMessageBox())
         save.Wait()
-        Assert.Equal("ثلاجة|5|900", Ask("SELECT materialName, quantity, purchasePrice FROM add_item WHERE id = 1").Single())
+        Assert.Equal("ثلاجة|5|900", Sql("SELECT materialName, quantity, purchasePrice FROM add_item WHERE id = 1").Single())
         save = Send("frm_add_item " & ItemMessage("insert", "ثلاجة", "111", "3", purchasePrice:="950"))
         AnswerMessageBox("Yes")
         Assert.Equal("نجاح: ✅ تم تحديث المادة وإضافة الكمية.", AnswerMessageBox())
         save.Wait()
-        Assert.Equal("ثلاجة|8|950", Ask("SELECT materialName, quantity, purchasePrice FROM add_item WHERE id = 1").Single())
+        Assert.Equal("ثلاجة|8|950", Sql("SELECT materialName, quantity, purchasePrice FROM add_item WHERE id = 1").Single())
         ' Editing: another item's name or barcode is refused.
         save = Send("frm_add_item " & ItemMessage("update", "ثلاجة", "222", "2", id:=2, originalQuantity:=2))
         Assert.Equal("تنبيه: توجد مادة أخرى بنفس الاسم. لم يحفظ شيء.", AnswerMessageBox())
@@ -184,7 +169,7 @@ Public Class ItemsSalesTests
         save = Send("frm_add_item " & ItemMessage("update", "غسالة", "111", "2", id:=2, originalQuantity:=2))
         Assert.Equal("تنبيه: الباركود مستخدم لمادة أخرى. لم يحفظ شيء.", AnswerMessageBox())
         save.Wait()
-        Assert.Equal({"1|ثلاجة|111", "2|غسالة|222"}, Ask("SELECT id, materialName, barcode FROM add_item ORDER BY id"))
+        Assert.Equal({"1|ثلاجة|111", "2|غسالة|222"}, Sql("SELECT id, materialName, barcode FROM add_item ORDER BY id"))
     End Sub
 
     <Fact>
@@ -193,16 +178,16 @@ Public Class ItemsSalesTests
         SeedItem("ثلاجة", "111", 10)
         Open(Of frm_add_item)("add-item", "frm_add_item")
         ' A sale takes 2 while the item is open at 10.
-        Ask("UPDATE add_item SET quantity = 8")
+        Sql("UPDATE add_item SET quantity = 8")
         Dim save = Send("frm_add_item " & ItemMessage("update", "ثلاجة", "111", "15", id:=1, originalQuantity:=10, purchasePrice:="950"))
         Assert.Equal("تنبيه: كمية المادة تغيرت بعد فتحها، والمتوفر الآن 8. لم يحفظ شيء. افتح المادة من جديد.", AnswerMessageBox())
         save.Wait()
-        Assert.Equal("8|900", Ask("SELECT quantity, purchasePrice FROM add_item").Single())
+        Assert.Equal("8|900", Sql("SELECT quantity, purchasePrice FROM add_item").Single())
         ' The quantity left as opened: the other fields are saved and the stored quantity stays.
         save = Send("frm_add_item " & ItemMessage("update", "ثلاجة", "111", "10", id:=1, originalQuantity:=10, purchasePrice:="950"))
         Assert.Equal("نجاح: ✅ تم تحديث المادة بنجاح", AnswerMessageBox())
         save.Wait()
-        Assert.Equal("8|950", Ask("SELECT quantity, purchasePrice FROM add_item").Single())
+        Assert.Equal("8|950", Sql("SELECT quantity, purchasePrice FROM add_item").Single())
     End Sub
 
     <Fact>
@@ -214,7 +199,7 @@ Public Class ItemsSalesTests
         Dim delete = Send("frm_add_item {""action"":""delete"",""id"":1}")
         Assert.StartsWith("خطأ: ❌ خطأ أثناء العملية: ", AnswerMessageBox())
         delete.Wait()
-        Assert.Equal({"ثلاجة"}, Ask("SELECT materialName FROM add_item"))
+        Assert.Equal({"ثلاجة"}, Sql("SELECT materialName FROM add_item"))
     End Sub
 
     ' ---- Cash sales (J28–J32) ----
@@ -225,9 +210,9 @@ Public Class ItemsSalesTests
         SeedItem("ثلاجة", "111", 5)
         Open(Of frmSaleEntry)("sale-entry", "frmSaleEntry")
         Send("frmSaleEntry " & SaleMessage("saveSale", "علي", "1:ثلاجة:2:1100")).Wait()
-        Assert.Equal({"1|علي|0770|" & DateTime.Today.ToString("yyyy-MM-dd") & "|2200"}, Ask("SELECT SaleID, CustomerName, CustomerPhone, SaleDate, TotalAmount FROM Sales"))
-        Assert.Equal({"1|1|ثلاجة|2|1100|900"}, Ask("SELECT SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice FROM SalesItems"))
-        Assert.Equal("3", Ask("SELECT quantity FROM add_item").Single())
+        Assert.Equal({"1|علي|0770|" & DateTime.Today.ToString("yyyy-MM-dd") & "|2200"}, Sql("SELECT SaleID, CustomerName, CustomerPhone, SaleDate, TotalAmount FROM Sales"))
+        Assert.Equal({"1|1|ثلاجة|2|1100|900"}, Sql("SELECT SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice FROM SalesItems"))
+        Assert.Equal("3", Sql("SELECT quantity FROM add_item").Single())
         Dim reset = WaitForLine("[frmSaleEntry] message: ")
         Using doc = JsonDocument.Parse(reset.Substring("[frmSaleEntry] message: ".Length))
             Assert.Equal("resetForm", doc.RootElement.GetProperty("action").GetString())
@@ -256,7 +241,7 @@ Public Class ItemsSalesTests
         OnUi(Sub() report.Close())
         Assert.Equal("تنبيه: ✅ تم حفظ وطباعة الفاتورة بنجاح", AnswerMessageBox())
         save.Wait()
-        Assert.Equal("4", Ask("SELECT quantity FROM add_item").Single())
+        Assert.Equal("4", Sql("SELECT quantity FROM add_item").Single())
     End Sub
 
     <Fact>
@@ -268,9 +253,9 @@ Public Class ItemsSalesTests
         Assert.Contains("[frmSaleEntry] script: addToSaleFromData(1, " & JsonSerializer.Serialize("ثلاجة") & ", 2, 1100", String.Join(vbLf, Printed()))
         Send("frmSaleEntry " & SaleMessage("saveSale", "علي حسن", "1:ثلاجة:3:1000")).Wait()
         WaitFor(Function() entry.IsDisposed, "the edit form to close")
-        Assert.Equal({"1|علي حسن|3000"}, Ask("SELECT SaleID, CustomerName, TotalAmount FROM Sales"))
-        Assert.Equal({"1|3|1000"}, Ask("SELECT SaleID, Quantity, UnitPrice FROM SalesItems"))
-        Assert.Equal("7", Ask("SELECT quantity FROM add_item").Single())
+        Assert.Equal({"1|علي حسن|3000"}, Sql("SELECT SaleID, CustomerName, TotalAmount FROM Sales"))
+        Assert.Equal({"1|3|1000"}, Sql("SELECT SaleID, Quantity, UnitPrice FROM SalesItems"))
+        Assert.Equal("7", Sql("SELECT quantity FROM add_item").Single())
     End Sub
 
     <Fact>
@@ -319,13 +304,13 @@ Public Class ItemsSalesTests
         Dim delete = Send("frmSalesView {""action"":""deleteInvoice"",""data"":{""id"":1}}")
         Assert.StartsWith("تأكيد الحذف: ⚠️ هل أنت متأكد من حذف الفاتورة رقم 1؟", AnswerMessageBox("No"))
         delete.Wait()
-        Assert.Equal(1, Ask("SELECT SaleID FROM Sales").Count)
+        Assert.Equal(1, Sql("SELECT SaleID FROM Sales").Count)
         delete = Send("frmSalesView {""action"":""deleteInvoice"",""data"":{""id"":1}}")
         AnswerMessageBox("Yes")
         Assert.Equal("نجاح: ✅ تم حذف الفاتورة بنجاح وتم إرجاع جميع المواد إلى المخزن", AnswerMessageBox())
         delete.Wait()
-        Assert.Empty(Ask("SELECT SaleID FROM Sales UNION ALL SELECT SaleID FROM SalesItems"))
-        Assert.Equal("5", Ask("SELECT quantity FROM add_item").Single())
+        Assert.Empty(Sql("SELECT SaleID FROM Sales UNION ALL SELECT SaleID FROM SalesItems"))
+        Assert.Equal("5", Sql("SELECT quantity FROM add_item").Single())
     End Sub
 
     <Fact>
@@ -342,8 +327,8 @@ Public Class ItemsSalesTests
         Assert.Equal("خطأ: ❌ فشل في الحفظ: كمية أو سعر المادة (ثلاجة) غير صالح.", AnswerMessageBox())
         save.Wait()
         Assert.Equal(2, Printed().Count(Function(l) l = "[frmSaleEntry] message: {""action"":""saveFailed""}"))
-        Assert.Empty(Ask("SELECT SaleID FROM Sales UNION ALL SELECT SaleID FROM SalesItems"))
-        Assert.Equal({"5", "1"}, Ask("SELECT quantity FROM add_item ORDER BY id"))
+        Assert.Empty(Sql("SELECT SaleID FROM Sales UNION ALL SELECT SaleID FROM SalesItems"))
+        Assert.Equal({"5", "1"}, Sql("SELECT quantity FROM add_item ORDER BY id"))
     End Sub
 
     <Fact>
@@ -352,19 +337,19 @@ Public Class ItemsSalesTests
         SeedItem("ثلاجة", "111", 3)
         SeedSale("علي", DateTime.Today, 5)
         ' The item's purchase price changes after the sale; the sold line keeps its own cost.
-        Ask("UPDATE add_item SET purchasePrice = 950")
+        Sql("UPDATE add_item SET purchasePrice = 950")
         ' 5 come back (8 in stock), so 9 is more than there is: nothing changes, the form stays open.
         Dim entry = EditSale(1)
         Dim save = Send("frmSaleEntry " & SaleMessage("saveSale", "علي", "1:ثلاجة:9:1100"))
         Assert.Equal("خطأ: ❌ فشل في الحفظ: الكمية في المخزن لا تكفي للمادة (ثلاجة). المتوفر: 8، المطلوب: 9", AnswerMessageBox())
         save.Wait()
-        Assert.Equal("3", Ask("SELECT quantity FROM add_item").Single())
-        Assert.Equal({"5|900"}, Ask("SELECT Quantity, PurchasePrice FROM SalesItems"))
+        Assert.Equal("3", Sql("SELECT quantity FROM add_item").Single())
+        Assert.Equal({"5|900"}, Sql("SELECT Quantity, PurchasePrice FROM SalesItems"))
         ' 7 fits: 8 - 7 leaves 1.
         Send("frmSaleEntry " & SaleMessage("saveSale", "علي", "1:ثلاجة:7:1100")).Wait()
         WaitFor(Function() entry.IsDisposed, "the edit form to close")
-        Assert.Equal("1", Ask("SELECT quantity FROM add_item").Single())
-        Assert.Equal({"7|900"}, Ask("SELECT Quantity, PurchasePrice FROM SalesItems"))
+        Assert.Equal("1", Sql("SELECT quantity FROM add_item").Single())
+        Assert.Equal({"7|900"}, Sql("SELECT Quantity, PurchasePrice FROM SalesItems"))
     End Sub
 
     <Fact>
@@ -372,8 +357,8 @@ Public Class ItemsSalesTests
         Dashboard()
         Const name As String = "<b>""A&B""</b>"
         Const customer As String = "<i>'O'</i></script>"
-        Ask("INSERT INTO add_item (materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice, notes) VALUES ('<b>""A&B""</b>', 'x''1', 4, 900, 1100, 1200, '<script>n</script>')")
-        Ask("INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('<i>''O''</i></script>', '0770', date('now', 'localtime'), 1100);
+        Sql("INSERT INTO add_item (materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice, notes) VALUES ('<b>""A&B""</b>', 'x''1', 4, 900, 1100, 1200, '<script>n</script>')")
+        Sql("INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('<i>''O''</i></script>', '0770', date('now', 'localtime'), 1100);
              INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (1, 1, '<b>""A&B""</b>', 1, 1100, 900);")
         ' The item page: in the row's data attributes and cells.
         Dim items = Open(Of frm_add_item)("add-item", "frm_add_item")

@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.Reflection
 Imports System.Text.Json
-Imports Microsoft.Data.Sqlite
 Imports Microsoft.Web.WebView2.Core
 
 ''' <summary>Installment sales: new, printed and edited loans (frmLoanEntry), and paying installments.</summary>
@@ -42,22 +41,6 @@ Public Class LoanTests
                         Dim view = form.Controls.OfType(Of Microsoft.Web.WebView2.WinForms.WebView2)().First()
                         Return Net.WebUtility.HtmlDecode(CStr(GetType(CoreWebView2).GetField("html", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(view.CoreWebView2)))
                     End Function)
-    End Function
-
-    ' Rows of the query, columns joined with "|".
-    Private Function Sql(query As String) As List(Of String)
-        Dim rows As New List(Of String)
-        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False")
-            db.Open()
-            Using cmd As New SqliteCommand(query, db), r = cmd.ExecuteReader()
-                Do
-                    While r.Read()
-                        rows.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i), Inv))))
-                    End While
-                Loop While r.NextResult()
-            End Using
-        End Using
-        Return rows
     End Function
 
     Private Shared Function Day(months As Integer) As String

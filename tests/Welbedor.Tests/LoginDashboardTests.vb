@@ -47,19 +47,6 @@ Public Class LoginDashboardTests
         End Get
     End Property
 
-    Private Function Sql(text As String) As List(Of String)
-        Dim rows As New List(Of String)
-        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False")
-            db.Open()
-            Using cmd As New SqliteCommand(text, db), r = cmd.ExecuteReader()
-                While r.Read()
-                    rows.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i)))))
-                End While
-            End Using
-        End Using
-        Return rows
-    End Function
-
     ''' <summary>Mono's InputBox is a Form titled with the caption: types the answer and clicks OK.</summary>
     Private Sub AnswerInputBox(title As String, answer As String)
         Dim box As Form = Nothing

@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports Microsoft.Data.Sqlite
 Imports Microsoft.Web.WebView2.Core
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -56,6 +57,22 @@ Public MustInherit Class ProgramTest
             Return Path.Combine(Home, "share", "Welbedor pro", "SqlServer", "Welbedor_pro.db")
         End Get
     End Property
+
+    ''' <summary>Runs SQL on the program's database and returns the rows of every statement, columns joined by "|".</summary>
+    Protected Function Sql(text As String) As List(Of String)
+        Dim rows As New List(Of String)
+        Using db As New SqliteConnection("Data Source=" & Database & ";Pooling=False")
+            db.Open()
+            Using cmd As New SqliteCommand(text, db), r = cmd.ExecuteReader()
+                Do
+                    While r.Read()
+                        rows.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r.GetValue(i), Globalization.CultureInfo.InvariantCulture))))
+                    End While
+                Loop While r.NextResult()
+            End Using
+        End Using
+        Return rows
+    End Function
 
     ''' <summary>Starts the program as its users do, PackagedStartup.Main, on a new STA thread.</summary>
     Protected Sub StartProgram()
