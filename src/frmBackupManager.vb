@@ -53,11 +53,11 @@ Public Class frmBackupManager
             Dim title As String = Path.GetFileNameWithoutExtension(fi.Name)
             sb.AppendLine($"
             <div class='card'>
-              <h3>{title}</h3>
+              <h3>{Net.WebUtility.HtmlEncode(title)}</h3>
               <p>التاريخ: {dateText}</p>
               <div class='buttons'>
-                <button onclick='restoreBackup(""{fName}"")'>استعادة</button>
-                <button onclick='deleteBackup(""{fName}"")' style='background-color:#dc3545'>حذف</button>
+                <button onclick='restoreBackup({JsonSerializer.Serialize(fName)})'>استعادة</button>
+                <button onclick='deleteBackup({JsonSerializer.Serialize(fName)})' style='background-color:#dc3545'>حذف</button>
               </div>
             </div>")
         Next

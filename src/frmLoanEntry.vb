@@ -283,7 +283,7 @@ Public Class frmLoanEntry
 
       </div>
     </div>
-    <div class='row'>
+    <div class='row' id='monthlyFields'>
       <div class='input-group'>
         <label for='monthlyValue'>القسط الشهري</label>
         <input type='number' id='monthlyValue' placeholder='القسط الشهري' oninput='autoCalcFromMonthly()'>
@@ -292,7 +292,7 @@ Public Class frmLoanEntry
         <label for='monthsCount'>عدد الأشهر</label>
         <input type='number' id='monthsCount' placeholder='عدد الأشهر' oninput='autoCalcFromMonths()'>
       </div>
-     <div class='input-group' style='display: none;'>
+     <div class='input-group' id='freeAmountGroup' style='display: none;'>
   <label for='freeAmount'>مبلغ حر</label>
   <input type='number' id='freeAmount' placeholder='مبلغ حر'>
 </div>
@@ -402,9 +402,9 @@ Public Class frmLoanEntry
       const type = document.getElementById('distributionType').value;
       
       document.getElementById('freeAmountGroup').style.display = type === 'free' ? 'block' : 'none';
-      document.getElementById('monthlyFields').style.display = type !== 'free' ? 'block' : 'none';
+      document.getElementById('monthlyFields').style.display = type !== 'free' ? '' : 'none';
       
-      updateRemaining();
+      updateRemainingAmount();
     }}
 
     function addToSale(itemName, itemPrice, productId, sourceRow) {{
@@ -975,9 +975,9 @@ if (installmentDay !== dayOfMonth && installmentDay !== lastDayOfMonth) {{
 function updateFromTotalAmount() {{
   const total = parseFloat(document.getElementById('totalAmount').value) || 0;
   const received = parseFloat(document.getElementById('receivedAmount').value) || 0;
-  const remaining = total - received;
+  const remaining = roundMoney(total - received);
   document.getElementById('remainingAmount').value = remaining;
-  if (paidSchedule) return;
+  if (paidSchedule || remaining <= 0) return;
 
   // إذا اختار نوع التوزيع، نعيد الحساب حسب النوع
   const type = document.getElementById('distributionType').value;
@@ -1638,7 +1638,7 @@ function addLoadedSaleItem(id, name, qty, price, total) {{
 
         For Each installment As JsonElement In installments
             Dim command As New SqlCommand(query, connection, transaction)
-            Dim amount As Decimal = Convert.ToDecimal(installment.GetProperty("amount").GetString())
+            Dim amount As Decimal = Convert.ToDecimal(installment.GetProperty("amount").GetString(), System.Globalization.CultureInfo.InvariantCulture)
             command.Parameters.AddWithValue("@LoanID", loanId)
             command.Parameters.AddWithValue("@Amount", amount)
 
@@ -1727,9 +1727,9 @@ function addLoadedSaleItem(id, name, qty, price, total) {{
 
             ' محاولة تحليل التاريخ بالصيغة الصحيحة
             If DateTime.TryParseExact(dateStr, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, Nothing) Then
-                Return DateTime.ParseExact(dateStr, "yyyy-MM-dd", Nothing)
+                Return DateTime.ParseExact(dateStr, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
             ElseIf DateTime.TryParseExact(dateStr, "yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, Nothing) Then
-                Return DateTime.ParseExact(dateStr, "yyyy/MM/dd", Nothing)
+                Return DateTime.ParseExact(dateStr, "yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture)
             ElseIf DateTime.TryParse(dateStr, Nothing) Then
                 Return DateTime.Parse(dateStr)
             End If
@@ -1753,8 +1753,8 @@ function addLoadedSaleItem(id, name, qty, price, total) {{
                 Return data.GetProperty(parent).GetProperty(propertyName).GetDecimal()
             ElseIf element.ValueKind = JsonValueKind.String Then
                 Dim str = data.GetProperty(parent).GetProperty(propertyName).GetString()
-                If Decimal.TryParse(str, Nothing) Then
-                    Return Decimal.Parse(str)
+                If Decimal.TryParse(str, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, Nothing) Then
+                    Return Decimal.Parse(str, System.Globalization.CultureInfo.InvariantCulture)
                 End If
             End If
         Catch
@@ -1853,9 +1853,9 @@ function addLoadedSaleItem(id, name, qty, price, total) {{
                     Next
 
                     ' تعبئة الحقول المالية والتواريخ
-                    js.AppendLine($"document.getElementById('purchaseDate').value = '{CDate(loanReader("PurchaseDate")).ToString("yyyy-MM-dd")}'")
-                    js.AppendLine($"document.getElementById('dueDate').value = '{CDate(loanReader("DueDate")).ToString("yyyy-MM-dd")}'")
-                    js.AppendLine($"document.getElementById('endDate').value = '{CDate(loanReader("EndDate")).ToString("yyyy-MM-dd")}'")
+                    js.AppendLine($"document.getElementById('purchaseDate').value = '{CDate(loanReader("PurchaseDate")).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)}'")
+                    js.AppendLine($"document.getElementById('dueDate').value = '{CDate(loanReader("DueDate")).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)}'")
+                    js.AppendLine($"document.getElementById('endDate').value = '{CDate(loanReader("EndDate")).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)}'")
                     js.AppendLine($"document.getElementById('distributionType').value = '{loanReader("DistributionType")}'")
                     Dim monthlyValue As String
                     If Not IsDBNull(loanReader("MonthlyValue")) Then
@@ -1866,10 +1866,10 @@ function addLoadedSaleItem(id, name, qty, price, total) {{
                     End If
                     js.AppendLine($"document.getElementById('monthlyValue').value = '{monthlyValue}'")
                     js.AppendLine($"document.getElementById('monthsCount').value = '{loanReader("MonthsCount")}'")
-                    js.AppendLine($"document.getElementById('freeAmount').value = '{loanReader("FreeAmount")}'")
-                    js.AppendLine($"document.getElementById('totalAmount').value = '{loanReader("TotalAmount")}'")
-                    js.AppendLine($"document.getElementById('receivedAmount').value = '{loanReader("ReceivedAmount")}'")
-                    js.AppendLine($"document.getElementById('remainingAmount').value = '{loanReader("RemainingAmount")}'")
+                    js.AppendLine(FormattableString.Invariant($"document.getElementById('freeAmount').value = '{loanReader("FreeAmount")}'"))
+                    js.AppendLine(FormattableString.Invariant($"document.getElementById('totalAmount').value = '{loanReader("TotalAmount")}'"))
+                    js.AppendLine(FormattableString.Invariant($"document.getElementById('receivedAmount').value = '{loanReader("ReceivedAmount")}'"))
+                    js.AppendLine(FormattableString.Invariant($"document.getElementById('remainingAmount').value = '{loanReader("RemainingAmount")}'"))
                 End If
                 loanReader.Close()
 

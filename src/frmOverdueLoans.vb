@@ -286,14 +286,13 @@ ORDER BY DaysLate DESC, i.DueDate"
     Private Async Sub frmOverdueLoans_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             Await WebView21.EnsureCoreWebView2Async(Nothing, Nothing)
+            ' CoreWebView2 exists only after the Await above, so the handler is attached here, inside
+            ' the Try: a failed initialisation ends in the message box and attaches nothing.
+            AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf WebView2_WebMessageReceived
             Dim html As String = GenerateHtmlFromDatabase()
             WebView21.NavigateToString(html)
         Catch ex As Exception
             MessageBox.Show("فشل في تحميل الصفحة: " & ex.Message)
         End Try
-
-        ' Messages come only from button clicks on the loaded page, so attaching the handler after
-        ' navigation does not miss any.
-        AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf WebView2_WebMessageReceived
     End Sub
 End Class

@@ -231,11 +231,11 @@ Public Class frmPayment
             ' CoreWebView2 exists only after this completes. Navigation and attaching the message
             ' handler both depend on it.
             Await WebView21.EnsureCoreWebView2Async()
+            AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf WebView2_WebMessageReceived
             WebView21.NavigateToString(GenerateHtmlFromDatabase())
         Catch ex As Exception
             MessageBox.Show("فشل في تحميل الصفحة: " & ex.Message)
         End Try
-        AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf WebView2_WebMessageReceived
     End Sub
 
 End Class

@@ -94,10 +94,9 @@ Public Class frmPrintSaleReport
                 End Using
             End Using
         Catch ex As Exception
-            ' Any failure, including a LogoPath value that is not a byte array, yields this short
-            ' page instead. It has no print script, but it still loads successfully and sets
-            ' IsReportReady.
-            Return "<p>خطأ: " & ex.Message & "</p>"
+            ' Any failure, including a LogoPath value that is not a byte array, goes to the caller:
+            ' no page is shown, so IsReportReady stays False.
+            Throw
         End Try
 
         ' The braces in the CSS and script are doubled because this is an interpolated string. The

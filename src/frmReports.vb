@@ -867,7 +867,7 @@ WHERE YEAR(l.PurchaseDate) = YEAR(GETDATE())")
         html.Append("<table><tr><th>نوع العملية</th><th>التاريخ</th><th>اسم المادة</th><th>الكمية</th><th>سعر الشراء</th><th>سعر البيع</th><th>الخسارة</th></tr>")
 
         Dim query As String = "
-        SELECT 'نقدي' AS SaleType, S.SaleDate AS Date, A.MaterialName, SI.Quantity,
+        SELECT N'نقدي' AS SaleType, S.SaleDate AS Date, A.MaterialName, SI.Quantity,
                ISNULL(SI.PurchasePrice, A.purchasePrice) AS purchasePrice, SI.UnitPrice,
                ((ISNULL(SI.PurchasePrice, A.purchasePrice) - SI.UnitPrice) * SI.Quantity) AS LossAmount,
                CASE WHEN SI.PurchasePrice IS NULL THEN 1 ELSE 0 END AS EstimatedCost
@@ -878,7 +878,7 @@ WHERE YEAR(l.PurchaseDate) = YEAR(GETDATE())")
 
         UNION ALL
 
-        SELECT 'أقساط' AS SaleType, L.PurchaseDate AS Date, A.MaterialName, LI.Quantity,
+        SELECT N'أقساط' AS SaleType, L.PurchaseDate AS Date, A.MaterialName, LI.Quantity,
                ISNULL(LI.PurchasePrice, A.purchasePrice), LI.UnitPrice,
                ((ISNULL(LI.PurchasePrice, A.purchasePrice) - LI.UnitPrice) * LI.Quantity) AS LossAmount,
                CASE WHEN LI.PurchasePrice IS NULL THEN 1 ELSE 0 END

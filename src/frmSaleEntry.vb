@@ -730,7 +730,7 @@ Public Class frmSaleEntry
                 ' The page reads these cells back with parseInt and parseFloat.
                 sb.AppendLine("<td>" & reader("quantity") & "</td>")
                 ' Use the cash sale price column
-                sb.AppendLine("<td>" & reader("cashSalePrice") & "</td>")
+                sb.AppendLine("<td>" & Convert.ToString(reader("cashSalePrice"), Globalization.CultureInfo.InvariantCulture) & "</td>")
                 sb.AppendLine("</tr>")
             End While
         End Using
@@ -788,6 +788,8 @@ Public Class frmSaleEntry
         ' Closes only when editing an existing sale that was opened from the sales list. A new
         ' sale keeps the form open for the next invoice.
         If currentSaleId > 0 AndAlso openedFromSalesView Then Me.Close()
+        ' The cleared page is a new invoice, so the next save inserts instead of updating this sale.
+        currentSaleId = -1
     End Sub
 
     ' A line's purchase cost: when a kept cost exists for the item it wins,
@@ -820,7 +822,7 @@ Public Class frmSaleEntry
         Dim customerPhone As String = data.GetProperty("customerPhone").GetString()
         ' The form sends yyyy-MM-dd. An empty date string makes DateTime.Parse throw, so the save
         ' fails before anything is written.
-        Dim saleDate As DateTime = DateTime.Parse(data.GetProperty("saleDate").GetString())
+        Dim saleDate As DateTime = DateTime.Parse(data.GetProperty("saleDate").GetString(), Globalization.CultureInfo.InvariantCulture)
         Dim items As JsonElement = data.GetProperty("items")
         Dim totalAmount As Decimal = data.GetProperty("totalAmount").GetDecimal()
         Dim mySaleId As Integer
@@ -1015,7 +1017,7 @@ Public Class frmSaleEntry
                 Dim script As String = "
                 document.getElementById('customerName').value = " & JsonSerializer.Serialize(reader("CustomerName").ToString()) & ";
                 document.getElementById('customerPhone').value = " & JsonSerializer.Serialize(reader("CustomerPhone").ToString()) & ";
-                document.getElementById('saleDate').value = '" & CDate(reader("SaleDate")).ToString("yyyy-MM-dd") & "';
+                document.getElementById('saleDate').value = '" & CDate(reader("SaleDate")).ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "';
             "
                 Await WebView21.CoreWebView2.ExecuteScriptAsync(script)
             End If
@@ -1065,6 +1067,7 @@ Public Class frmSaleEntry
         ' Decided before the reset, because a form about to close is not reset at all.
         Dim shouldClose As Boolean = currentSaleId > 0 AndAlso Me.openedFromSalesView
         If Not shouldClose Then ResetSaleForm("")
+        currentSaleId = -1
 
         Try
             Dim report As New frmPrintSaleReport(mySaleId)

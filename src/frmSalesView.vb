@@ -515,12 +515,13 @@ Public Class frmSalesView
                 COUNT(si.ItemID) AS ItemsCount, SUM(si.Quantity) AS PiecesCount, s.TotalAmount
                 FROM Sales s
                 JOIN SalesItems si ON s.SaleID = si.SaleID
-                WHERE s.SaleDate BETWEEN @fromDate AND @toDate
+                WHERE s.SaleDate >= @fromDate AND s.SaleDate < @toDate
                 GROUP BY s.SaleID, s.SaleDate, s.CustomerName, s.CustomerPhone, s.TotalAmount
                 ORDER BY s.SaleDate DESC", con)
 
             cmd.Parameters.AddWithValue("@fromDate", currentMonthStart)
-            cmd.Parameters.AddWithValue("@toDate", currentMonthEnd)
+            ' Before the day after the last day, so a sale at any time on the last day is listed.
+            cmd.Parameters.AddWithValue("@toDate", currentMonthEnd.AddDays(1))
             Dim rdr As SqlDataReader = cmd.ExecuteReader()
             While rdr.Read()
                 ' The row layout is built the same way in GetSalesHtml, FilterSales and
@@ -535,8 +536,8 @@ Public Class frmSalesView
                 dataHtml.AppendLine($"<td>{Net.WebUtility.HtmlEncode(rdr("CustomerPhone").ToString())}</td>")
                 dataHtml.AppendLine($"<td>{rdr("ItemsCount")}</td>")
                 ' "#,0.##" groups thousands and keeps at most two decimals. Example: 1234567.5
-                ' becomes "1,234,567.5" under a culture that uses comma grouping.
-                dataHtml.AppendLine($"<td>{Convert.ToDecimal(rdr("TotalAmount")).ToString("#,0.##")}</td>")
+                ' becomes "1,234,567.5", in the invariant culture whatever the machine's.
+                dataHtml.AppendLine($"<td>{Convert.ToDecimal(rdr("TotalAmount")).ToString("#,0.##", Globalization.CultureInfo.InvariantCulture)}</td>")
                 dataHtml.AppendLine("<td>")
                 ' SaleID is written as a bare number inside onclick. The id then reaches the host
                 ' as a JSON number, which the GetInt32 calls in the handlers require.
@@ -629,8 +630,8 @@ Public Class frmSalesView
         Try
             ' The values come from type='date' inputs in yyyy-MM-dd form. The page refuses to post
             ' when either one is empty.
-            Dim fromDate As Date = Date.Parse(data.GetProperty("fromDate").GetString())
-            Dim toDate As Date = Date.Parse(data.GetProperty("toDate").GetString())
+            Dim fromDate As Date = Date.Parse(data.GetProperty("fromDate").GetString(), Globalization.CultureInfo.InvariantCulture)
+            Dim toDate As Date = Date.Parse(data.GetProperty("toDate").GetString(), Globalization.CultureInfo.InvariantCulture)
 
             Dim dataHtml As New StringBuilder
 
@@ -641,13 +642,14 @@ Public Class frmSalesView
                     COUNT(si.ItemID) AS ItemsCount, SUM(si.Quantity) AS PiecesCount, s.TotalAmount
                     FROM Sales s
                     JOIN SalesItems si ON s.SaleID = si.SaleID
-                    WHERE s.SaleDate BETWEEN @fromDate AND @toDate
+                    WHERE s.SaleDate >= @fromDate AND s.SaleDate < @toDate
                     GROUP BY s.SaleID, s.SaleDate, s.CustomerName, s.CustomerPhone, s.TotalAmount
                     ORDER BY s.SaleDate DESC", con)
 
-                ' The dates are passed as parameters, so user input never enters the SQL text.
+                ' The dates are passed as parameters, so user input never enters the SQL text. The
+                ' end is the day after toDate, so a sale at any time on toDate is included.
                 cmd.Parameters.AddWithValue("@fromDate", fromDate)
-                cmd.Parameters.AddWithValue("@toDate", toDate)
+                cmd.Parameters.AddWithValue("@toDate", toDate.AddDays(1))
 
                 Dim rdr As SqlDataReader = cmd.ExecuteReader()
                 While rdr.Read()
@@ -657,7 +659,7 @@ Public Class frmSalesView
                     dataHtml.AppendLine($"<td>{Net.WebUtility.HtmlEncode(rdr("CustomerName").ToString())}</td>")
                     dataHtml.AppendLine($"<td>{Net.WebUtility.HtmlEncode(rdr("CustomerPhone").ToString())}</td>")
                     dataHtml.AppendLine($"<td>{rdr("ItemsCount")}</td>")
-                    dataHtml.AppendLine($"<td>{Convert.ToDecimal(rdr("TotalAmount")).ToString("#,0.##")}</td>")
+                    dataHtml.AppendLine($"<td>{Convert.ToDecimal(rdr("TotalAmount")).ToString("#,0.##", Globalization.CultureInfo.InvariantCulture)}</td>")
                     dataHtml.AppendLine("<td>")
                     dataHtml.AppendLine($"<button class='action-btn btn-view' onclick='viewInvoice({rdr("SaleID")})'>")
                     dataHtml.AppendLine("<i class='fas fa-eye'></i> عرض")
@@ -853,7 +855,7 @@ Public Class frmSalesView
                     dataHtml.AppendLine($"<td>{Net.WebUtility.HtmlEncode(rdr("CustomerName").ToString())}</td>")
                     dataHtml.AppendLine($"<td>{Net.WebUtility.HtmlEncode(rdr("CustomerPhone").ToString())}</td>")
                     dataHtml.AppendLine($"<td>{rdr("ItemsCount")}</td>")
-                    dataHtml.AppendLine($"<td>{Convert.ToDecimal(rdr("TotalAmount")).ToString("#,0.##")}</td>")
+                    dataHtml.AppendLine($"<td>{Convert.ToDecimal(rdr("TotalAmount")).ToString("#,0.##", Globalization.CultureInfo.InvariantCulture)}</td>")
                     dataHtml.AppendLine("<td>")
                     dataHtml.AppendLine($"<button class='action-btn btn-view' onclick='viewInvoice({rdr("SaleID")})'><i class='fas fa-eye'></i> عرض</button>")
                     dataHtml.AppendLine($"<button class='action-btn btn-print' onclick='printInvoice({rdr("SaleID")})'><i class='fas fa-print'></i> طباعة</button>")

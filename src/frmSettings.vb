@@ -119,7 +119,7 @@ Public Class frmSettings
                 insertCmd.Parameters.AddWithValue("@Phone2", json.GetProperty("Phone2").GetString())
                 insertCmd.Parameters.AddWithValue("@FacebookPage", json.GetProperty("FacebookPage").GetString())
                 insertCmd.Parameters.AddWithValue("@Notes", json.GetProperty("Notes").GetString())
-                insertCmd.Parameters.AddWithValue("@LogoPath", If(imageBytes Is Nothing, DBNull.Value, imageBytes))
+                insertCmd.Parameters.Add(New SqlParameter("@LogoPath", SqlDbType.Image) With {.Value = If(imageBytes Is Nothing, DBNull.Value, imageBytes)})
                 insertCmd.Parameters.AddWithValue("@TelegramID", json.GetProperty("TelegramID").GetString()) ' ✅ TelegramID
 
                 ' 5) تنفيذ والتأكيد
@@ -234,7 +234,7 @@ Public Class frmSettings
     const data = {storeDataJson};
 
     window.onload = () => {{
-      if(data.StoreName) {{
+      if(data.StoreName !== undefined) {{
         document.getElementById('StoreName').value = data.StoreName;
         document.getElementById('Address').value = data.Address;
         document.getElementById('Phone1').value = data.Phone1;
@@ -297,6 +297,9 @@ Public Class frmSettings
         ' With no row, "{}" reaches the page. There data.StoreName is undefined, so the fields
         ' stay empty.
         Dim storeData As String = "{}"
+        ' The logo is set by script once the page has loaded: inlined in the page, a large one
+        ' would pass the size limit of NavigateToString.
+        Dim logoScript As String = ""
         Using conn As SqlConnection = New SqlConnection(connectionString)
             conn.Open()
             Dim cmd As SqlCommand = New SqlCommand("SELECT TOP 1 * FROM StoreSettings", conn)
@@ -320,10 +323,12 @@ Public Class frmSettings
                     .FacebookPage = reader("FacebookPage").ToString(),
                     .Notes = reader("Notes").ToString(),
                     .TelegramID = reader("TelegramID").ToString(),
-                    .LogoPath = logoString
+                    .LogoPath = ""
                 })
+                logoScript = $"document.getElementById('preview').src = {JsonSerializer.Serialize(logoString)};"
             End If
         End Using
+        AddHandler WebView21.NavigationCompleted, Sub() WebView21.ExecuteScriptAsync(logoScript)
         WebView21.NavigateToString(GetHtml(storeData))
     End Sub
 

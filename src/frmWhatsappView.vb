@@ -10,6 +10,8 @@ Imports OpenQA.Selenium.Support.UI
 Public Class frmWhatsappView
 
     Private driver As ChromeDriver
+    ' True while a batch is sending: the one shared driver serves one batch at a time.
+    Private isSending As Boolean = False
     Private connectionString As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
 
     Private Sub LoadDataAndRender()
@@ -217,6 +219,9 @@ Public Class frmWhatsappView
     End Sub
 
     Private Async Sub WebView2_WebMessageReceived(sender As Object, e As CoreWebView2WebMessageReceivedEventArgs)
+        ' A click while a batch is still sending is ignored.
+        If isSending Then Return
+        isSending = True
         Try
             ' postMessage was given an object, so WebMessageAsJson is that object serialised. A
             ' missing property makes GetProperty throw and aborts the rest of the batch into the
@@ -270,6 +275,8 @@ Public Class frmWhatsappView
 
         Catch ex As Exception
             MessageBox.Show("⚠ حدث خطأ أثناء استقبال الرسائل من WebView: " & ex.Message, "خطأ", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            isSending = False
         End Try
     End Sub
 

@@ -171,9 +171,12 @@ Public Class login_email
 
             AddHandler WebView21.CoreWebView2.WebMessageReceived, AddressOf WebView2_MessageReceived
 
+            ' The saved login is filled in once the page has loaded, however long that takes.
+            Dim loaded As New TaskCompletionSource(Of Boolean)
+            AddHandler WebView21.CoreWebView2.NavigationCompleted, Sub() loaded.TrySetResult(True)
             WebView21.NavigateToString(GetLoginHtml())
 
-            Await System.Threading.Tasks.Task.Delay(1000)
+            Await loaded.Task
 
             If My.Settings.RememberMe Then
                 Dim savedEmail As String = My.Settings.SavedEmail

@@ -160,12 +160,14 @@ Public Class AdminTests
         Assert.Equal(": تم حفظ الإعدادات بنجاح.", AnswerMessageBox())
         Assert.Equal({"متجر النور|123456|000102"}, Sql("SELECT StoreName, TelegramID, hex(LogoPath) FROM StoreSettings"))
 
-        ' Opened again, the page is filled from the row, the logo as a data URL.
+        ' Opened again, the page is filled from the row; the logo, as a data URL, by a script once
+        ' the page has loaded, so a large one does not pass NavigateToString's size limit.
         Sidebar(Of frmSettings)("settings")
         Dim data = JsonDocument.Parse(Regex.Match(Page("frmSettings"), "const data = (\{.*?\});").Groups(1).Value).RootElement
         Assert.Equal("متجر النور", data.GetProperty("StoreName").GetString())
         Assert.Equal("123456", data.GetProperty("TelegramID").GetString())
-        Assert.Equal("data:image/png;base64,AAEC", data.GetProperty("LogoPath").GetString())
+        Assert.Equal("", data.GetProperty("LogoPath").GetString())
+        Assert.Equal("[frmSettings] script: document.getElementById('preview').src = ""data:image/png;base64,AAEC"";", WaitForLine("[frmSettings] script: "))
 
         ' Saved with the placeholder picture the row is replaced and keeps no logo.
         Send("frmSettings " & SettingsSave("متجر الأمل", "", "https://via.placeholder.com/300x300?text=logo"))

@@ -264,10 +264,14 @@ Public Class ItemsSalesTests
         SeedItem("ثلاجة", "111", 10)
         SeedSale("علي", DateTime.Today, 1)
         SeedSale("حسن", New DateTime(2024, 3, 10), 2)
+        SeedSale("سعد", New DateTime(Date.Today.Year, Date.Today.Month, 1).AddMonths(1).AddDays(-1), 1)
+        ' Both at 15:00 on the last day of a range: the filter's and this month's.
+        Sql("UPDATE Sales SET SaleDate = SaleDate || ' 15:00:00' WHERE SaleID > 1")
         Dim page = WebUtility.HtmlDecode(Open(Of frmSalesView)("print-sale", "frmSalesView"))
         Assert.Contains("<td>علي</td>", page)
+        Assert.Contains("<td>سعد</td>", page)
         Assert.DoesNotContain("<td>حسن</td>", page)
-        Send("frmSalesView {""action"":""filterSales"",""data"":{""fromDate"":""2024-03-01"",""toDate"":""2024-03-31""}}").Wait()
+        Send("frmSalesView {""action"":""filterSales"",""data"":{""fromDate"":""2024-03-01"",""toDate"":""2024-03-10""}}").Wait()
         Assert.Contains("<td>حسن</td>", LastSalesRows())
         Assert.DoesNotContain("<td>علي</td>", LastSalesRows())
         Send("frmSalesView {""action"":""searchCustomer"",""data"":{""text"":""عل""}}").Wait()
@@ -276,6 +280,24 @@ Public Class ItemsSalesTests
         Send("frmSalesView {""action"":""refreshSales""}").Wait()
         Assert.Contains("viewInvoice(1)", LastSalesRows())
         Assert.DoesNotContain("viewInvoice(2)", LastSalesRows())
+    End Sub
+
+    <Fact>
+    Public Sub Prices_and_totals_reach_the_pages_with_a_decimal_point_on_a_machine_with_a_decimal_comma()
+        Dashboard()
+        Dim sale = SaleMessage("saveSale", "حسن", "1:ثلاجة:1:1100.25")
+        ' ps-AF writes 1234.5 as "1.234,5" and has a Hijri calendar.
+        UseCulture("ps-AF")
+        Sql("INSERT INTO add_item (materialName, barcode, quantity, purchasePrice, cashSalePrice, salePrice) VALUES ('ثلاجة', '111', 5, 900, 1100.25, 1200);
+             INSERT INTO Sales (CustomerName, CustomerPhone, SaleDate, TotalAmount) VALUES ('علي', '0770', '2024-03-10', 1234.5);
+             INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (1, 1, 'ثلاجة', 1, 1234.5, 900);")
+        Assert.Contains("<td>1100.25</td>", Open(Of frm_add_item)("add-item", "frm_add_item"))
+        Assert.Contains("<td>1100.25</td>", Open(Of frmSaleEntry)("sale-entry", "frmSaleEntry"))
+        Send("frmSaleEntry " & sale).Wait()
+        Assert.Equal({Date.Today.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)}, Sql("SELECT SaleDate FROM Sales WHERE CustomerName = 'حسن'"))
+        Open(Of frmSalesView)("print-sale", "frmSalesView")
+        Send("frmSalesView {""action"":""filterSales"",""data"":{""fromDate"":""2024-03-01"",""toDate"":""2024-03-10""}}").Wait()
+        Assert.Contains("<td>1,234.5</td>", LastSalesRows())
     End Sub
 
     <Fact>

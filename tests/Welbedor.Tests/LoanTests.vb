@@ -181,6 +181,25 @@ Public Class LoanTests
         Assert.Equal({"2", "3"}, Sql("SELECT quantity FROM add_item ORDER BY id"))
     End Sub
 
+    <Fact>
+    Public Sub Amounts_and_dates_keep_their_values_on_a_machine_with_a_Hijri_calendar_and_a_decimal_comma()
+        Dashboard()
+        ' ps-AF writes 2400.5 as "2400,5" and reads "2400.5" as 24005; its calendar is the Hijri one.
+        UseCulture("ps-AF")
+        Open(Of frmLoanEntry)("add-loan")
+        Dim box = Post("frmLoanEntry", LoanMessage(2400.5D, 400.5D, Schedule(400.5D, 500, 500, 500, 500), {Item(1, 2)}))
+        Assert.Equal("نجاح: تم حفظ بيانات القسط بنجاح", box)
+        Dim d = Function(m As Integer) Day(m).Replace("/", "-")
+        Assert.Equal({$"2400.5|400.5|2000|{d(0)}|{d(5)}"}, Sql("SELECT TotalAmount, ReceivedAmount, RemainingAmount, PurchaseDate, EndDate FROM Loans"))
+        Assert.Equal({"400.5", "500", "500", "500", "500"}, Sql("SELECT Amount FROM Installments ORDER BY InstallmentID"))
+
+        OpenLoan("1")
+        Send("frmLoanEntry {""action"":""htmlLoaded""}").Wait()
+        Dim fill = WaitForLine("[frmLoanEntry] script: ")
+        Assert.Contains($"document.getElementById('purchaseDate').value = '{d(0)}'", fill)
+        Assert.Contains("document.getElementById('totalAmount').value = '2400.50'", fill)
+    End Sub
+
     ' A refused save: the box, the page unlocked with saveFailed, and the transaction rolled back.
     Private Sub AssertRefused(box As String, reason As String)
         Assert.StartsWith("خطأ: خطأ أثناء حفظ البيانات: ", box)

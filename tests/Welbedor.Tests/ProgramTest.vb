@@ -99,6 +99,14 @@ Public MustInherit Class ProgramTest
         ready.Wait()
     End Sub
 
+    ''' <summary>The machine's regional culture: the program's threads, this test's and the page's messages (which carry the sender's) take it.</summary>
+    Protected Sub UseCulture(name As String)
+        Dim culture As New Globalization.CultureInfo(name)
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = culture
+        Thread.CurrentThread.CurrentCulture = culture
+        OnUi(Sub() Thread.CurrentThread.CurrentCulture = culture)
+    End Sub
+
     ''' <summary>Runs f on the UI thread and waits for its result.</summary>
     Protected Function OnUi(Of T)(f As Func(Of T)) As T
         Return CType(marshal.Invoke(f), T)
