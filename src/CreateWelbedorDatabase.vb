@@ -62,7 +62,7 @@ Module CreateWelbedorDatabase
                 ' not matter. The keys are added afterwards by name. TotalPrice is computed and
                 ' stored by SQL Server, so inserts must not supply it: 3 units at 150.00 give
                 ' 450.00.
-                Dim tableQuery2 As String = "
+                Dim otherTablesQuery As String = "
                 IF OBJECT_ID('Customers') IS NULL BEGIN
                     CREATE TABLE Customers (
                         CustomerID INT IDENTITY(1,1) PRIMARY KEY,
@@ -196,7 +196,7 @@ Module CreateWelbedorDatabase
 
                 ' Because each CREATE is guarded, a rerun after a partial failure creates only the
                 ' tables still missing.
-                Using cmd As New SqlCommand(tableQuery2, connection)
+                Using cmd As New SqlCommand(otherTablesQuery, connection)
                     cmd.ExecuteNonQuery()
                 End Using
 

@@ -73,10 +73,10 @@ Public Class frmPrintLoanReport
     ''' file is retried too. Any other exception, such as access denied, returns False at once.
     ''' </summary>
     Private Function WaitForFileAccess(filePath As String, maxWaitSeconds As Integer) As Boolean
-        Dim startTime As Integer = 0
+        Dim attempts As Integer = 0
         Dim maxAttempts As Integer = maxWaitSeconds * 2 ' Check every 500ms
 
-        While startTime < maxAttempts
+        While attempts < maxAttempts
             Try
                 Using fs As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                     ' File is accessible
@@ -85,7 +85,7 @@ Public Class frmPrintLoanReport
             Catch ex As IOException
                 ' File is locked, wait
                 System.Threading.Thread.Sleep(500)
-                startTime += 1
+                attempts += 1
             Catch
                 ' Other error, file may not exist yet
                 Return False
@@ -199,10 +199,10 @@ Public Class frmPrintLoanReport
             Until(Function(drv)
                       ' The send icon path is tried first and climbs to its clickable ancestor.
                       ' Otherwise a button labelled "Send" in Arabic or English is looked for.
-                      Dim iconSel = drv.FindElements(By.CssSelector("span[data-icon='send']")) _
+                      Dim sendIcon = drv.FindElements(By.CssSelector("span[data-icon='send']")) _
                             .FirstOrDefault()
-                      If iconSel IsNot Nothing AndAlso iconSel.Displayed Then _
-                      Return AscendToClickable(iconSel)
+                      If sendIcon IsNot Nothing AndAlso sendIcon.Displayed Then _
+                      Return AscendToClickable(sendIcon)
                       Dim roleSel = New By() {
                         By.XPath("//div[@role='button' and (@aria-label='إرسال' or @aria-label='Send')]"),
                         By.XPath("//button[contains(@aria-label,'إرسال') or contains(@aria-label,'Send')]")
@@ -226,7 +226,7 @@ Public Class frmPrintLoanReport
         Dim storeName As String = ""
         Dim facebookPage As String = ""
         Dim logoUrl As String = "https://via.placeholder.com/150x50?text=LOGO"
-        Dim notesPlainText As String = ""
+        Dim notesHtml As String = ""
         Dim customerName As String = ""
         Dim customerPhone As String = ""
         Dim customerAddress As String = ""
@@ -256,12 +256,12 @@ Public Class frmPrintLoanReport
                             Dim notesRaw As String = If(rdr("Notes") IsNot DBNull.Value, rdr("Notes").ToString(), "")
                             ' CRLF is replaced before the lone LF and CR, so a Windows line break
                             ' gives one <br>, not two. Example: "a\r\nb" becomes "a<br>b".
-                            notesPlainText = notesRaw.Replace(vbCrLf, "<br>").Replace(vbLf, "<br>").Replace(vbCr, "<br>")
+                            notesHtml = notesRaw.Replace(vbCrLf, "<br>").Replace(vbLf, "<br>").Replace(vbCr, "<br>")
                             ' This keeps whitespace and every character from space upward and
                             ' drops other control characters. Notes are inserted without HTML
                             ' encoding, so the <br> tags and any markup stored in Notes render as
                             ' HTML.
-                            notesPlainText = New String(notesPlainText.Where(Function(ch) Char.IsWhiteSpace(ch) OrElse ch >= " "c).ToArray())
+                            notesHtml = New String(notesHtml.Where(Function(ch) Char.IsWhiteSpace(ch) OrElse ch >= " "c).ToArray())
 
                             If Not IsDBNull(rdr("LogoPath")) Then
                                 Dim logoData As Object = rdr("LogoPath")
@@ -490,7 +490,7 @@ Public Class frmPrintLoanReport
         <div><p><strong>المتبقي</strong></p><p>{remainingAmount:#,0.##} د.ع</p></div>
     </div>
 
-    <div class='footer-note'>{notesPlainText}</div>
+    <div class='footer-note'>{notesHtml}</div>
 
     <div class='signature-container'>
         <div class='signature-space'>
@@ -545,13 +545,13 @@ Public Class frmPrintLoanReport
 
     Private Async Function SendInvoiceToWhatsApp() As Task
         ' الخطوة 0: إعداد متغيرات الملف
-        Dim downloadsFolder As String = "C:\Temp\WelbedorInvoices"
-        If Not Directory.Exists(downloadsFolder) Then Directory.CreateDirectory(downloadsFolder)
+        Dim invoicesFolder As String = "C:\Temp\WelbedorInvoices"
+        If Not Directory.Exists(invoicesFolder) Then Directory.CreateDirectory(invoicesFolder)
 
         ' The name depends only on loanId, so sending again overwrites the earlier PDF for that
         ' loan.
         Dim pdfFileName As String = $"Invoice_{loanId}.pdf"
-        Dim pdfFilePath As String = Path.Combine(downloadsFolder, pdfFileName)
+        Dim pdfFilePath As String = Path.Combine(invoicesFolder, pdfFileName)
 
         Try
             ' الخطوة 1: تنظيف ملفات PDF قديمة
@@ -710,7 +710,7 @@ Public Class frmPrintLoanReport
 
                 ' إضافة رسالة
                 Try
-                    Dim msgBox = WaitAnyDisplayed(
+                    Dim messageInput = WaitAnyDisplayed(
                                     driver,
                                     selectors:={
                                         By.CssSelector("div[title='اكتب رسالة']"),
@@ -718,8 +718,8 @@ Public Class frmPrintLoanReport
                                     },
                                     timeoutSec:=3
                                 )
-                    If msgBox IsNot Nothing Then
-                        msgBox.SendKeys("مرحباً، إليك تفاصيل الفاتورة الخاصة بك.")
+                    If messageInput IsNot Nothing Then
+                        messageInput.SendKeys("مرحباً، إليك تفاصيل الفاتورة الخاصة بك.")
                     End If
                 Catch
                 End Try
@@ -742,7 +742,7 @@ Public Class frmPrintLoanReport
                 End Try
 
                 ' إرسال الرسالة
-                Dim buttonFound As Boolean = False
+                Dim sendButtonMissing As Boolean = False
                 Try
                     Dim sendButton = WaitForSendButton(driver, 15)
                     If sendButton IsNot Nothing Then
@@ -751,13 +751,13 @@ Public Class frmPrintLoanReport
                         ' The flag is set when no send button was located, which includes a wait
                         ' timeout. In that case the user is asked to send by hand, and True is
                         ' returned after 30 s with no delivery check.
-                        buttonFound = True
+                        sendButtonMissing = True
                     End If
                 Catch ex As Exception
-                    buttonFound = True
+                    sendButtonMissing = True
                 End Try
 
-                If buttonFound Then
+                If sendButtonMissing Then
                     MessageBox.Show("لم يتم العثور على زر الإرسال." & vbCrLf &
                     "الرجاء الضغط على زر الإرسال يدوياً في واتساب.",
                     "إرسال يدوي", MessageBoxButtons.OK, MessageBoxIcon.Information)

@@ -36,7 +36,7 @@ Public Class frmPrintSaleReport
     End Property
 
     Private Function GenerateSaleHtml() As String
-        Dim storeName = "", address = "", phones1 = "", phones2 = "", FacebookPage = "", notes = "", imageUrl = ""
+        Dim storeName = "", address = "", phone1 = "", phone2 = "", FacebookPage = "", notes = "", imageUrl = ""
         Dim customerName = "", customerPhone = "", saleDate = ""
         Dim totalAmount As Decimal = 0D
         Dim itemsHtml As New Text.StringBuilder()
@@ -49,8 +49,8 @@ Public Class frmPrintSaleReport
                     If rdr.Read() Then
                         storeName = rdr.Item("StoreName").ToString()
                         address = rdr.Item("Address").ToString()
-                        phones1 = rdr.Item("Phone1").ToString()
-                        phones2 = rdr.Item("Phone2").ToString()
+                        phone1 = rdr.Item("Phone1").ToString()
+                        phone2 = rdr.Item("Phone2").ToString()
                         FacebookPage = rdr.Item("FacebookPage").ToString
                         ' The CR LF pair is replaced first so that it becomes one <br> rather than
                         ' two.
@@ -142,8 +142,8 @@ th {{ background: #f2f2f2; }}
       <strong>تاريخ البيع:</strong> {saleDate}
     </div>
     <div>
-      <strong>الهاتف 1:</strong> {phones1}<br>
-      <strong>الهاتف 2:</strong> {phones2}<br>
+      <strong>الهاتف 1:</strong> {phone1}<br>
+      <strong>الهاتف 2:</strong> {phone2}<br>
       <strong>العنوان:</strong> {address}<br>
       <strong>فيسبوك:</strong> {FacebookPage}
     </div>

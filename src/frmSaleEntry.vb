@@ -825,7 +825,7 @@ Public Class frmSaleEntry
         Dim saleDate As DateTime = DateTime.Parse(data.GetProperty("saleDate").GetString(), Globalization.CultureInfo.InvariantCulture)
         Dim items As JsonElement = data.GetProperty("items")
         Dim totalAmount As Decimal = data.GetProperty("totalAmount").GetDecimal()
-        Dim mySaleId As Integer
+        Dim savedSaleId As Integer
 
         Using conn As New SqlConnection(connectionString)
             conn.Open()
@@ -881,7 +881,7 @@ Public Class frmSaleEntry
                         cmd.Parameters.AddWithValue("@saleId", editingSaleId)
                         cmd.ExecuteNonQuery()
                     End Using
-                    mySaleId = editingSaleId
+                    savedSaleId = editingSaleId
                 Else
                     ' SCOPE_IDENTITY returns a numeric value, hence the Convert.ToInt32. It reads
                     ' the identity from this batch only, not from inserts made by other sessions.
@@ -890,7 +890,7 @@ Public Class frmSaleEntry
                         cmd.Parameters.AddWithValue("@phone", customerPhone)
                         cmd.Parameters.AddWithValue("@date", saleDate)
                         cmd.Parameters.AddWithValue("@total", totalAmount)
-                        mySaleId = Convert.ToInt32(cmd.ExecuteScalar())
+                        savedSaleId = Convert.ToInt32(cmd.ExecuteScalar())
                     End Using
                 End If
 
@@ -909,7 +909,7 @@ Public Class frmSaleEntry
                     ' The line is inserted before its stock is deducted. A later stock failure
                     ' still rolls the insert back, because both run on the same transaction.
                     Using cmd As New SqlCommand("INSERT INTO SalesItems (SaleID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice) VALUES (@saleId, @itemId, @name, @qty, @price, " & LineCostSql & ")", conn, tran)
-                        cmd.Parameters.AddWithValue("@saleId", mySaleId)
+                        cmd.Parameters.AddWithValue("@saleId", savedSaleId)
                         cmd.Parameters.AddWithValue("@itemId", itemId)
                         cmd.Parameters.AddWithValue("@name", itemName)
                         cmd.Parameters.AddWithValue("@qty", quantity)
@@ -950,7 +950,7 @@ Public Class frmSaleEntry
                 tran.Commit()
             End Using
         End Using
-        Return mySaleId
+        Return savedSaleId
     End Function
 
     ' Re-enables the form's Save buttons when a save attempt failed, so the user
@@ -1054,10 +1054,10 @@ Public Class frmSaleEntry
     ' Same persist path as a plain save, but it also opens the report viewer and
     ' waits for the report to be ready before showing it.
     Private Async Sub SaveSaleAndPrint(data As JsonElement)
-        Dim mySaleId As Integer
+        Dim savedSaleId As Integer
         Try
             ' Runs on the UI thread, and any failure is reported before printing is attempted.
-            mySaleId = PersistSale(connectionString, currentSaleId, data)
+            savedSaleId = PersistSale(connectionString, currentSaleId, data)
         Catch ex As Exception
             NotifySaveFailed()
             MessageBox.Show("❌ فشل في الحفظ: " & ex.Message, "خطأ", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -1070,7 +1070,7 @@ Public Class frmSaleEntry
         currentSaleId = -1
 
         Try
-            Dim report As New frmPrintSaleReport(mySaleId)
+            Dim report As New frmPrintSaleReport(savedSaleId)
             Await report.LoadReportAsync()
             Dim elapsedMs As Integer = 0
             ' Polls every 100 ms and gives up after 150 waits, about 15 seconds of delay time.

@@ -312,11 +312,11 @@ Public Class frmWhatsappView
             ' box begins.
             Await Task.Delay(4000)
 
-            Dim InputBox As IWebElement = Nothing
+            Dim messageInput As IWebElement = Nothing
             Try
                 ' Selectors are tried in this order on every poll. The titled boxes come first
                 ' because the bare contenteditable selector matches any editable element.
-                InputBox = WaitAnyDisplayed(driver, New By() {
+                messageInput = WaitAnyDisplayed(driver, New By() {
                     By.CssSelector("div[title='اكتب رسالة']"),
                     By.CssSelector("div[title='Type a message']"),
                     By.CssSelector("div[contenteditable='true']")
@@ -325,7 +325,7 @@ Public Class frmWhatsappView
             End Try
 
             ' لم يظهر مربع الكتابة، نرجع false
-            If InputBox Is Nothing Then
+            If messageInput Is Nothing Then
                 Return False
             End If
 
@@ -347,9 +347,9 @@ Public Class frmWhatsappView
                 Else
                     ' عند عدم ظهور الزر نرجع لمربع الكتابة وننقر Enter
                     Try
-                        InputBox.Click()
+                        messageInput.Click()
                         Await Task.Delay(400)
-                        InputBox.SendKeys(OpenQA.Selenium.Keys.Enter)
+                        messageInput.SendKeys(OpenQA.Selenium.Keys.Enter)
                         Await Task.Delay(1200)
                     Catch ex As Exception
                         ' فشل النقر أو Enter
