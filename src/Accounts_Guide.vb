@@ -8,8 +8,7 @@ Imports System.Text.Json
 Public Class Accounts_Guide
 
     ''' <summary>
-    ''' Points to the local default SQL Server instance with Windows authentication. DeleteLoan
-    ''' repeats the same string.
+    ''' Points to the local default SQL Server instance with Windows authentication.
     ''' </summary>
     Private connectionString As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
 
@@ -37,10 +36,7 @@ Public Class Accounts_Guide
             Return
         End If
 
-        ' This copy must match connectionString above. The delete writes through it, while the
-        ' card and summary queries read through the field.
-        Dim conStr As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
-        Using con As New SqlConnection(conStr)
+        Using con As New SqlConnection(connectionString)
             con.Open()
             ' All four steps share one transaction, so a failure in any of them leaves both the
             ' stock counts and the loan rows as they were.

@@ -23,8 +23,7 @@ Public Class frmDashboard
     Private currentForm As Form = Nothing ' متغير لتتبع النافذة الحالية
     Private WithEvents heartbeatTimer As New Timer()
     ''' <summary>
-    ''' The local default SQL Server instance with Windows authentication. The same string also
-    ''' appears in GetDashboardHtml and GetLoanIdFromUser.
+    ''' The local default SQL Server instance with Windows authentication.
     ''' </summary>
     Private connectionString As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
 
@@ -158,9 +157,7 @@ Public Class frmDashboard
         Dim lateInstallments As New List(Of String)        ' لتكوين جدول الاقساط المتاخرة
         Dim todayInstallments As New List(Of String)       ' لتكوين جدول اقساط اليوم
 
-        Dim connStr As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
-
-        Using conn As New SqlConnection(connStr)
+        Using conn As New SqlConnection(connectionString)
             conn.Open()
 
             ' إجمالي الاقساط
@@ -490,7 +487,7 @@ Public Class frmDashboard
             Return 0
         End If
         loanId = CInt(input)
-        Using conn As New SqlConnection("Server=.;Database=Welbedor_pro;Integrated Security=True;")
+        Using conn As New SqlConnection(connectionString)
             conn.Open()
             ' The id is checked against Loans before a form is built for it.
             Using cmd As New SqlCommand("SELECT COUNT(*) FROM Loans WHERE LoanID = @LoanID", conn)

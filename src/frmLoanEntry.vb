@@ -1550,7 +1550,7 @@ function addLoadedSaleItem(id, name, qty, price, total) {{
             ' @keepCost, @keptCost and @costItemId are not added in this method. The
             ' AddLineCostParameters call must supply them, or the insert fails.
             Using lineCommand As New SqlCommand("INSERT INTO LoanItems (LoanID, ItemID, MaterialName, Quantity, UnitPrice, PurchasePrice)
-        VALUES (@LoanID, @ItemID, @MaterialName, @Quantity, @UnitPrice, CASE WHEN @keepCost = 1 THEN @keptCost ELSE (SELECT purchasePrice FROM add_item WHERE id = @costItemId) END)", connection, transaction)
+        VALUES (@LoanID, @ItemID, @MaterialName, @Quantity, @UnitPrice, " & frmSaleEntry.LineCostSql & ")", connection, transaction)
                 lineCommand.Parameters.AddWithValue("@LoanID", loanId)
                 lineCommand.Parameters.AddWithValue("@ItemID", If(itemId > 0, CObj(itemId), DBNull.Value))
                 lineCommand.Parameters.AddWithValue("@MaterialName", itemElement.GetProperty("name").GetString())

@@ -21,9 +21,7 @@ Public Class frmOverdueLoans
 
             ' An unpaid row always counts. A partial row counts only while a balance is left. A
             ' missing PaidAmount is treated as 0.
-            Dim whereClause As String = "(Status = N'غير مدفوع' OR (Status = N'جزئي' AND Amount > ISNULL(PaidAmount, 0)))"
-
-            ' Only the constant whereClause is interpolated here. DATEDIFF(day) counts midnight
+            ' Only the constant OpenInstallmentCondition is interpolated here. DATEDIFF(day) counts midnight
             ' boundaries, so a due date of yesterday at 23:00 shows as 1 day late. The date-only
             ' comparison keeps items due today off the list. The most overdue rows come first.
             Dim sql As String = $"
@@ -39,7 +37,7 @@ SELECT
 FROM Installments i
 INNER JOIN Loans l ON i.LoanID = l.LoanID
 INNER JOIN Customers c ON l.CustomerID = c.CustomerID
-WHERE {whereClause}
+WHERE {frmUnpaidLoans.OpenInstallmentCondition}
   AND CAST(i.DueDate AS DATE) < CAST(GETDATE() AS DATE)
 ORDER BY DaysLate DESC, i.DueDate"
 

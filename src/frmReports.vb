@@ -240,27 +240,7 @@ Public Class frmReports
         SELECT
             CAST(YEAR(SoldOn) AS VARCHAR(4)) + '/' + RIGHT('0' + CAST(MONTH(SoldOn) AS VARCHAR(2)), 2) AS YearMonth,
             SUM(Profit) AS NetProfit
-        FROM (
-            SELECT L.PurchaseDate AS SoldOn, (LI.UnitPrice - ISNULL(LI.PurchasePrice, A.purchasePrice)) * LI.Quantity AS Profit
-            FROM Loans L
-            JOIN LoanItems LI ON L.LoanID = LI.LoanID
-            JOIN add_item A ON LI.ItemID = A.id
-            UNION ALL
-            SELECT S.SaleDate, (SI.UnitPrice - ISNULL(SI.PurchasePrice, A.purchasePrice)) * SI.Quantity
-            FROM Sales S
-            JOIN SalesItems SI ON S.SaleID = SI.SaleID
-            JOIN add_item A ON SI.ItemID = A.id
-            UNION ALL
-            -- الخصم أو الزيادة على إجمالي الفاتورة التي لها مواد
-            SELECT L.PurchaseDate, L.TotalAmount - T.ItemsTotal
-            FROM Loans L
-            JOIN (SELECT LoanID, SUM(Quantity * UnitPrice) AS ItemsTotal FROM LoanItems GROUP BY LoanID) T ON T.LoanID = L.LoanID
-            WHERE ABS(L.TotalAmount - T.ItemsTotal) >= 0.01
-            UNION ALL
-            SELECT S.SaleDate, S.TotalAmount - T.ItemsTotal
-            FROM Sales S
-            JOIN (SELECT SaleID, SUM(Quantity * UnitPrice) AS ItemsTotal FROM SalesItems GROUP BY SaleID) T ON T.SaleID = S.SaleID
-            WHERE ABS(S.TotalAmount - T.ItemsTotal) >= 0.01
+        FROM (" & SoldProfitLines & "
         ) AS AllSales
         GROUP BY YEAR(SoldOn), MONTH(SoldOn)
         ORDER BY YEAR(SoldOn), MONTH(SoldOn)
@@ -361,27 +341,7 @@ LEFT JOIN (
 ) p ON l.LoanID = p.LoanID
 WHERE YEAR(l.PurchaseDate) = YEAR(GETDATE())")
 
-            Dim netProfitQuery As String = "SELECT SUM(Profit) FROM (
-            SELECT L.PurchaseDate AS SoldOn, (LI.UnitPrice - ISNULL(LI.PurchasePrice, A.purchasePrice)) * LI.Quantity AS Profit
-            FROM Loans L
-            JOIN LoanItems LI ON L.LoanID = LI.LoanID
-            JOIN add_item A ON LI.ItemID = A.id
-            UNION ALL
-            SELECT S.SaleDate, (SI.UnitPrice - ISNULL(SI.PurchasePrice, A.purchasePrice)) * SI.Quantity
-            FROM Sales S
-            JOIN SalesItems SI ON S.SaleID = SI.SaleID
-            JOIN add_item A ON SI.ItemID = A.id
-            UNION ALL
-            -- الخصم أو الزيادة على إجمالي الفاتورة التي لها مواد
-            SELECT L.PurchaseDate, L.TotalAmount - T.ItemsTotal
-            FROM Loans L
-            JOIN (SELECT LoanID, SUM(Quantity * UnitPrice) AS ItemsTotal FROM LoanItems GROUP BY LoanID) T ON T.LoanID = L.LoanID
-            WHERE ABS(L.TotalAmount - T.ItemsTotal) >= 0.01
-            UNION ALL
-            SELECT S.SaleDate, S.TotalAmount - T.ItemsTotal
-            FROM Sales S
-            JOIN (SELECT SaleID, SUM(Quantity * UnitPrice) AS ItemsTotal FROM SalesItems GROUP BY SaleID) T ON T.SaleID = S.SaleID
-            WHERE ABS(S.TotalAmount - T.ItemsTotal) >= 0.01) AS AllSales WHERE YEAR(SoldOn) = YEAR(GETDATE())"
+            Dim netProfitQuery As String = "SELECT SUM(Profit) FROM (" & SoldProfitLines & ") AS AllSales WHERE YEAR(SoldOn) = YEAR(GETDATE())"
 
             thisYearProfit = ReadAmount(con, netProfitQuery)
             ' Appending " - 1" turns the trailing YEAR(GETDATE()) filter into the previous year,
@@ -463,27 +423,7 @@ WHERE YEAR(l.PurchaseDate) = YEAR(GETDATE())")
                 GROUP BY LTRIM(RTRIM(C.Name)), LTRIM(RTRIM(ISNULL(C.Phone, N'')))
                 UNION ALL
                 SELECT SoldOn, 0, 0, Profit
-                FROM (
-            SELECT L.PurchaseDate AS SoldOn, (LI.UnitPrice - ISNULL(LI.PurchasePrice, A.purchasePrice)) * LI.Quantity AS Profit
-            FROM Loans L
-            JOIN LoanItems LI ON L.LoanID = LI.LoanID
-            JOIN add_item A ON LI.ItemID = A.id
-            UNION ALL
-            SELECT S.SaleDate, (SI.UnitPrice - ISNULL(SI.PurchasePrice, A.purchasePrice)) * SI.Quantity
-            FROM Sales S
-            JOIN SalesItems SI ON S.SaleID = SI.SaleID
-            JOIN add_item A ON SI.ItemID = A.id
-            UNION ALL
-            -- الخصم أو الزيادة على إجمالي الفاتورة التي لها مواد
-            SELECT L.PurchaseDate, L.TotalAmount - T.ItemsTotal
-            FROM Loans L
-            JOIN (SELECT LoanID, SUM(Quantity * UnitPrice) AS ItemsTotal FROM LoanItems GROUP BY LoanID) T ON T.LoanID = L.LoanID
-            WHERE ABS(L.TotalAmount - T.ItemsTotal) >= 0.01
-            UNION ALL
-            SELECT S.SaleDate, S.TotalAmount - T.ItemsTotal
-            FROM Sales S
-            JOIN (SELECT SaleID, SUM(Quantity * UnitPrice) AS ItemsTotal FROM SalesItems GROUP BY SaleID) T ON T.SaleID = S.SaleID
-            WHERE ABS(S.TotalAmount - T.ItemsTotal) >= 0.01) AS Lines
+                FROM (" & SoldProfitLines & ") AS Lines
             ) AS Activity
             GROUP BY YEAR(SoldOn), MONTH(SoldOn)
             ORDER BY YEAR(SoldOn), MONTH(SoldOn)"

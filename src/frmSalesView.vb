@@ -744,7 +744,7 @@ Public Class frmSalesView
             Dim id As Integer = data.GetProperty("id").GetInt32()
 
             ' تأكيد الحذف
-            Dim result As DialogResult = MessageBox.Show($"⚠️ هل أنت متأكد من حذف الفاتورة رقم {id}؟" & Chr(13) & Chr(10) &
+            Dim result As DialogResult = MessageBox.Show($"⚠️ هل أنت متأكد من حذف الفاتورة رقم {id}؟" & vbCrLf &
                                                        "سيتم إرجاع جميع المواد إلى المخزن تلقائياً.",
                                                       "تأكيد الحذف",
                                                       MessageBoxButtons.YesNo,
@@ -904,7 +904,7 @@ Public Class frmSalesView
     ''' </summary>
     Private Async Function LoadSaleData(saleId As Integer) As Task
         Try
-            Using con As New SqlConnection("Server=.;Database=Welbedor_pro;Integrated Security=True;")
+            Using con As New SqlConnection(connectionString)
                 con.Open()
 
                 Dim cmd As New SqlCommand("SELECT * FROM Sales WHERE SaleID = @id", con)

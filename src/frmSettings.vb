@@ -15,9 +15,8 @@ Public Class frmSettings
     Private connectionString As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
     ' ✅ دالة لضمان وجود العمود TelegramID داخل جدول StoreSettings
     Private Sub EnsureTelegramIDColumnExists()
-        Dim connStr As String = connectionString
         Try
-            Using conn As New SqlConnection(connStr)
+            Using conn As New SqlConnection(connectionString)
                 conn.Open()
 
                 ' التحقق من وجود العمود

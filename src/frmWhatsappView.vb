@@ -32,7 +32,7 @@ Public Class frmWhatsappView
         FROM Loans l
         INNER JOIN Customers c ON l.CustomerID = c.CustomerID
         INNER JOIN Installments i ON i.LoanID = l.LoanID
-        WHERE {"(Status = N'غير مدفوع' OR (Status = N'جزئي' AND Amount > ISNULL(PaidAmount, 0)))"}
+        WHERE {frmUnpaidLoans.OpenInstallmentCondition}
           AND CAST(i.DueDate AS DATE) <= CAST(GETDATE() AS DATE)
         ORDER BY i.DueDate DESC
         "
