@@ -797,11 +797,6 @@ Public Class Accounts_Guide
         Dim totalSum, paidSum, remainingSum As Decimal
         Dim cardsCount As Integer = 0
 
-        totalSum = 0D
-        paidSum = 0D
-        remainingSum = 0D
-        cardsCount = 0
-
         ' A database error is swallowed here. Whatever was summed before the error is still sent,
         ' so the bar can show zeros or partial totals.
         Try
@@ -837,14 +832,12 @@ Public Class Accounts_Guide
 
                     Using r = cmd.ExecuteReader()
                         While r.Read()
-                            Dim ta As Decimal = 0D, pa As Decimal = 0D
-                            If Not IsDBNull(r("TotalAmount")) Then Decimal.TryParse(r("TotalAmount").ToString(), ta)
-                            If Not IsDBNull(r("PaidAmount")) Then Decimal.TryParse(r("PaidAmount").ToString(), pa)
-                            ' rem is bracketed because REM is a keyword in Visual Basic.
-                            Dim [rem] As Decimal = ta - pa
-                            totalSum += ta
-                            paidSum += pa
-                            remainingSum += [rem]
+                            Dim totalAmount As Decimal = 0D, paidAmount As Decimal = 0D
+                            If Not IsDBNull(r("TotalAmount")) Then Decimal.TryParse(r("TotalAmount").ToString(), totalAmount)
+                            If Not IsDBNull(r("PaidAmount")) Then Decimal.TryParse(r("PaidAmount").ToString(), paidAmount)
+                            totalSum += totalAmount
+                            paidSum += paidAmount
+                            remainingSum += totalAmount - paidAmount
                             cardsCount += 1
                         End While
                     End Using

@@ -481,12 +481,10 @@ Public Class frmDashboard
             Return 0 ' لم يتم إدخال شيء
         End If
         Dim loanId As Integer
-        Dim parsedId As Integer
-        If Not Integer.TryParse(input, parsedId) Then
+        If Not Integer.TryParse(input, loanId) Then
             MessageBox.Show("معرف القسط يجب أن يكون رقماً صحيحاً", "خطأ في الإدخال", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return 0
         End If
-        loanId = CInt(input)
         Using conn As New SqlConnection(connectionString)
             conn.Open()
             ' The id is checked against Loans before a form is built for it.

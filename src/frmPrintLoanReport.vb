@@ -217,9 +217,8 @@ Public Class frmPrintLoanReport
     End Function
 
     Private Function GenerateLoanReportHtml() As String
-        Dim tempFolder As String = Path.Combine(Path.GetTempPath(), "Welbedor_Report_Assets")
         Try
-            Directory.CreateDirectory(tempFolder)
+            Directory.CreateDirectory(assetsFolder)
         Catch
         End Try
 
@@ -266,7 +265,7 @@ Public Class frmPrintLoanReport
                             If Not IsDBNull(rdr("LogoPath")) Then
                                 Dim logoData As Object = rdr("LogoPath")
                                 Try
-                                    Dim logoFilePath As String = Path.Combine(tempFolder, "logo.png")
+                                    Dim logoFilePath As String = Path.Combine(assetsFolder, "logo.png")
                                     If TypeOf logoData Is Byte() Then
                                         Dim logoBytes As Byte() = DirectCast(logoData, Byte())
                                         ' Logos up to 800000 bytes are embedded as a base64 data
@@ -292,7 +291,7 @@ Public Class frmPrintLoanReport
                                             logoUrl = logoPath
                                         ElseIf logoPath <> "" AndAlso File.Exists(logoPath) Then
                                             Dim fileName = "logo_" & System.IO.Path.GetFileName(logoPath)
-                                            Dim destinationPath = Path.Combine(tempFolder, fileName)
+                                            Dim destinationPath = Path.Combine(assetsFolder, fileName)
                                             ' Overwrite is on so reopening the report doesn't fail
                                             ' on the copy left by an earlier load. The "logo_"
                                             ' prefix keeps this copy from clashing with the fixed
@@ -607,7 +606,7 @@ Public Class frmPrintLoanReport
         End Try
 
         ' An empty or blank phone is rejected before normalizing, with its own message.
-        If String.IsNullOrWhiteSpace((customerPhone)) Then
+        If String.IsNullOrWhiteSpace(customerPhone) Then
             MessageBox.Show("لا يوجد رقم هاتف مسجل للزبون", "خطأ", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         End If
@@ -642,7 +641,7 @@ Public Class frmPrintLoanReport
 
             ' /select opens Explorer with the PDF highlighted. The quotes keep paths with spaces
             ' intact.
-            Dim explorerProcess = Process.Start("explorer.exe", $"/select,""{pdfFilePath}""")
+            Process.Start("explorer.exe", $"/select,""{pdfFilePath}""")
 
             MessageBox.Show("تم فتح واتساب والملف في نافذتين منفصلتين." & vbCrLf &
                           vbCrLf & "الخطوات:" & vbCrLf &

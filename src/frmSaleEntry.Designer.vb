@@ -37,7 +37,7 @@ Partial Class frmSaleEntry
         WebView21.Name = "WebView21"
         WebView21.Size = New Size(800, 447)
         WebView21.TabIndex = 1
-        WebView21.ZoomFactor = 1D
+        WebView21.ZoomFactor = 1R
         ' 
         ' frmSaleEntry
         ' 

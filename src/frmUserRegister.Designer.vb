@@ -36,7 +36,7 @@ Partial Class frmUserRegister
         WebView21.Name = "WebView21"
         WebView21.Size = New Size(800, 447)
         WebView21.TabIndex = 4
-        WebView21.ZoomFactor = 1D
+        WebView21.ZoomFactor = 1R
         ' 
         ' frmUsers
         ' 
