@@ -1176,8 +1176,8 @@ table tr:last-child td {
         ' closing continues straight to Application.Exit.
         If String.IsNullOrWhiteSpace(chatId) Then Return
 
-        ' A SqlException is caught with no message, so a failed backup ends quietly. Any other
-        ' error, including an upload failure or an oversized file, is shown to the user.
+        ' Any error, including a failed backup, an upload failure or an oversized file, is shown
+        ' to the user.
         Try
             If Not Directory.Exists(backupFolder) Then Directory.CreateDirectory(backupFolder)
             Dim now As DateTime = DateTime.Now

@@ -31,7 +31,7 @@ Public Class frmLoanEntry
     End Sub
 
     Private Function GetHtml() As String
-        ' HTML للواجهة مع إضافة تحقق وتنبيهات محسنة
+        ' HTML للواجهة
         Dim productsHtml = GetProductsHtml()
 
         ' This is an interpolated string: doubled braces become single braces in the page, and
@@ -129,7 +129,7 @@ Public Class frmLoanEntry
       cursor: pointer;
     }}
     
-    /* أنماط جديدة للكرتين */
+    /* أنماط الكرتين */
     .card-container {{
       display: flex;
       gap: 20px;
@@ -497,7 +497,7 @@ Public Class frmLoanEntry
       const total = roundMoney(rows.reduce((sum, row) => sum + lineTotal(row), 0));
 
      document.getElementById('totalAmount').value = total;
-updateFromTotalAmount(); // ← وظيفة جديدة
+updateFromTotalAmount();
       updateRemainingAmount();
     }}
 

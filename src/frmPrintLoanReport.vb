@@ -543,7 +543,7 @@ Public Class frmPrintLoanReport
     End Sub
 
     Private Async Function SendInvoiceToWhatsApp() As Task
-        ' الخطوة 0: إعداد متغيرات الملف
+        ' إعداد متغيرات الملف
         Dim invoicesFolder As String = "C:\Temp\WelbedorInvoices"
         If Not Directory.Exists(invoicesFolder) Then Directory.CreateDirectory(invoicesFolder)
 
@@ -553,13 +553,13 @@ Public Class frmPrintLoanReport
         Dim pdfFilePath As String = Path.Combine(invoicesFolder, pdfFileName)
 
         Try
-            ' الخطوة 1: تنظيف ملفات PDF قديمة
+            ' تنظيف ملفات PDF قديمة
             If File.Exists(pdfFilePath) Then
                 File.Delete(pdfFilePath)
                 Await Task.Delay(300)
             End If
 
-            ' الخطوة 2: إنشاء ملف PDF
+            ' إنشاء ملف PDF
             Dim printSettings = WebView21.CoreWebView2.Environment.CreatePrintSettings()
             printSettings.ShouldPrintBackgrounds = True
             ' Turning header and footer off keeps the browser's title, URL and date lines off the
@@ -581,7 +581,7 @@ Public Class frmPrintLoanReport
             Return
         End Try
 
-        ' الخطوة 3: جلب رقم هاتف الزبون من قاعدة البيانات
+        ' جلب رقم هاتف الزبون من قاعدة البيانات
         Dim customerPhone As String = ""
         Try
             Using con As New SqlClient.SqlConnection(connectionString)
@@ -617,7 +617,7 @@ Public Class frmPrintLoanReport
             Return
         End If
 
-        ' الخطوة 4: التحقق من أن الملف غير مقفول
+        ' التحقق من أن الملف غير مقفول
         If Not WaitForFileAccess(pdfFilePath, 5) Then
             MessageBox.Show("الملف مقفول أو غير قابل للوصول. الرجاء المحاولة مرة أخرى.", "خطأ", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
@@ -629,7 +629,7 @@ Public Class frmPrintLoanReport
                       "الرجاء إرفاق الملف يدوياً من المكان المحفوظ",
                       "تم إنشاء الفاتورة", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
-        ' الخطوة 6: الآن يمكننا فتح واتساب في المتصفح (اختياري)
+        ' فتح واتساب في المتصفح
         Try
             ' This relies on NormalizePhoneNumber returning a number that starts with "0".
             ' Example: "07701234567" becomes "9647701234567".

@@ -394,7 +394,7 @@ WHERE YEAR(l.PurchaseDate) = YEAR(GETDATE())")
         Return WebUtility.HtmlEncode(value.ToString())
     End Function
 
-    ' تنسيق موحد للأرقام كعملة مع فاصلة الآلاف لالظهور بدون فواصل
+    ' تنسيق موحد للأرقام كعملة مع فاصلة الآلاف
     Private Function FormatCurrency(value As Object) As String
         ' Numbers are grouped with the ar-IQ culture's separator and show up to two decimals, with
         ' no trailing zeros. Example: 1250000.5 is shown as 1,250,000.5 د.ع. Callers use

@@ -582,7 +582,6 @@ Public Class frmSaleEntry
         sb.AppendLine("  document.querySelector('#saleItemsTable tbody').innerHTML = '';")
         sb.AppendLine("  document.getElementById('totalAmount').innerText = '0';")
         sb.AppendLine("  totalAmount = 0;")
-        sb.AppendLine("  // يُفضل تحديث جدول المخزن أيضًا من VB.NET عند الحاجة")
         sb.AppendLine("}")
 
         ' Adds a line to the sale list, or raises the quantity of an existing one

@@ -503,7 +503,7 @@ Public Class frmSalesView
         Using con As New SqlConnection(connectionString)
             con.Open()
 
-            ' تغيير الاستعلام لعرض جميع السجلات من بداية الشهر الحالي فقط
+            ' الاستعلام يعرض سجلات الشهر الحالي فقط
             Dim currentMonthStart As DateTime = New DateTime(DateTime.Now.Year, DateTime.Now.Month, 1)
             ' The range runs from the first day of the current month to the last day, whatever the
             ' month's length. Example: any day in February of a leap year gives 1 to 29 February.
@@ -727,7 +727,7 @@ Public Class frmSalesView
             Dim id As Integer = data.GetProperty("id").GetInt32()
 
             ' فتح نموذج تعديل الفاتورة في نافذة جديدة
-            Dim editForm As New frmSaleEntry(id, True) ' True = isEditMode
+            Dim editForm As New frmSaleEntry(id, True) ' True = openedFromSalesView
             editForm.Show()
 
         Catch ex As Exception

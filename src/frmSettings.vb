@@ -13,7 +13,7 @@ Public Class frmSettings
     ''' This connects to the local default SQL Server instance with Windows authentication.
     ''' </summary>
     Private connectionString As String = "Server=.;Database=Welbedor_pro;Integrated Security=True;"
-    ' ✅ دالة لضمان وجود العمود TelegramID داخل جدول StoreSettings
+    ' دالة لضمان وجود العمود TelegramID داخل جدول StoreSettings
     Private Sub EnsureTelegramIDColumnExists()
         Try
             Using conn As New SqlConnection(connectionString)
@@ -45,7 +45,7 @@ Public Class frmSettings
             MessageBox.Show("حدث خطأ أثناء التحقق/إضافة عمود TelegramID: " & ex.Message, "خطأ", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
-    ' ✅ Handle incoming messages from WebView2
+    ' Handle incoming messages from WebView2
     Private Sub WebView2_WebMessageReceived(sender As Object, e As CoreWebView2WebMessageReceivedEventArgs)
         ' The page posts an object, not a string, so it arrives as JSON text. The page always
         ' sends action and every field that ReplaceSettings reads.
@@ -58,7 +58,7 @@ Public Class frmSettings
         End If
     End Sub
 
-    ' ✅ Save to database function
+    ' Save to database function
     Private Sub SaveToDatabase(json As JsonElement)
         Try
             ReplaceSettings(json)
@@ -80,7 +80,7 @@ Public Class frmSettings
         MessageBox.Show("تم حفظ الإعدادات بنجاح.")
     End Sub
 
-    ' ✅ الحل: استبدال الإعدادات بدلاً من التكرار
+    ' استبدال الإعدادات بدلاً من التكرار
     Private Sub ReplaceSettings(json As JsonElement)
         Using conn As New SqlConnection(connectionString)
             conn.Open()
@@ -119,7 +119,7 @@ Public Class frmSettings
                 insertCmd.Parameters.AddWithValue("@FacebookPage", json.GetProperty("FacebookPage").GetString())
                 insertCmd.Parameters.AddWithValue("@Notes", json.GetProperty("Notes").GetString())
                 insertCmd.Parameters.Add(New SqlParameter("@LogoPath", SqlDbType.Image) With {.Value = If(imageBytes Is Nothing, DBNull.Value, imageBytes)})
-                insertCmd.Parameters.AddWithValue("@TelegramID", json.GetProperty("TelegramID").GetString()) ' ✅ TelegramID
+                insertCmd.Parameters.AddWithValue("@TelegramID", json.GetProperty("TelegramID").GetString())
 
                 ' 5) تنفيذ والتأكيد
                 insertCmd.ExecuteNonQuery()
@@ -131,7 +131,7 @@ Public Class frmSettings
     End Sub
 
 
-    ' ✅ HTML template with working save logic
+    ' HTML template
     Private Function GetHtml(storeDataJson As String) As String
         ' In this interpolated string, CSS and JS braces are doubled and {storeDataJson} is the
         ' only inserted value. Doubled double quotes produce one quote in the page.
@@ -291,7 +291,7 @@ Public Class frmSettings
 </html>"
     End Function
 
-    ' ✅ Handles rendering of the HTML using WebView2
+    ' Handles rendering of the HTML using WebView2
     Private Async Sub LoadSettingsAndRender()
         ' With no row, "{}" reaches the page. There data.StoreName is undefined, so the fields
         ' stay empty.

@@ -136,7 +136,6 @@ Public Class frmUserRegister
                 ' editUser/deleteUser the decoded name as a value rather than splicing it into
                 ' script text.
                 Dim user = WebUtility.HtmlEncode(reader("Username").ToString())
-                ' Store username in data attribute instead of directly in function call
                 html.AppendLine($"<div class='user-card' data-username=""{user}""><div class='user-info'><span class='user-icon'>👤</span><div><div class='username'>{user}</div><div class='password'>🔑 ••••••</div></div></div><div class='user-actions'><button class='edit-btn' onclick='editUser(this.closest("".user-card"").dataset.username)'><i class='fas fa-edit'></i></button><button class='delete-btn' onclick='deleteUser(this.closest("".user-card"").dataset.username)'><i class='fas fa-trash'></i></button></div></div>")
             End While
         End Using

@@ -138,7 +138,7 @@ Public Class frmWhatsappView
         Return sb.ToString()
     End Function
 
-    ' تطبيع رقم القارئ إلى "07" + 9 أرقام (الإجمالي 11)
+    ' تطبيع رقم الهاتف إلى "07" + 9 أرقام (الإجمالي 11)
     Private Function NormalizePhoneNumber(phone As String) As String
         ' Only "-" and "+" are stripped after LatinDigits. Any other separator, such as "(",
         ' leaves the length wrong and the number is rejected.

@@ -13,7 +13,7 @@ Public Class frm_materials
     Private Function GetProductsAsJson() As String
         Dim products As New List(Of Dictionary(Of String, Object))
 
-        ' ✅ اتصال بقاعدة بيانات SQL Server
+        ' اتصال بقاعدة بيانات SQL Server
         Dim connectionString As String = "Server=.;Database=Welbedor_pro;Trusted_Connection=True;"
 
         Using conn As New SqlConnection(connectionString)
