@@ -1215,8 +1215,6 @@ table tr:last-child td {
 
             Await SendBackupToTelegramAsync(botToken, chatId, backupPath)
             MessageBox.Show("تم النسخ الاحتياطي والإرسال إلى تيليجرام عند إغلاق البرنامج.", "نجاح", MessageBoxButtons.OK, MessageBoxIcon.Information)
-        Catch ex As SqlException
-            MessageBox.Show("خطأ أثناء النسخ الاحتياطي (الإغلاق): " & ex.Message, "إشعار", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Catch ex As Exception
             MessageBox.Show("خطأ أثناء النسخ الاحتياطي (الإغلاق): " & ex.Message, "إشعار", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally
